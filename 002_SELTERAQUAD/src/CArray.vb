@@ -954,7 +954,7 @@ Public Class CArray
           Dim dblMax As Double = StrictCDbl(smax)
           Dim sRangeErrorMessage As String
           sRangeErrorMessage = ManualRangeCheck(sProposedNewCellContents, dblMin, dblMax, True, _
-                  If(colDef.DataType = ArrayColumnDataTypeEnum.IntegerData, NumberTypeEnum.nNT_INTEGER, NumberTypeEnum.nNT_FLOAT))
+                  If(colDef.DataType = ArrayColumnDataTypeEnum.IntegerData, NumberTypeEnum.OnlyIntegers, NumberTypeEnum.IntegersAndReals))
           If sRangeErrorMessage <> "" Then
             sMessage = Caption & vbNewLine & sColInstanceCaption & vbNewLine & sRangeErrorMessage
             Return False
@@ -1498,13 +1498,13 @@ Public Class CArray
       Dim rcm As New ContextMenu
 
       'Copy mnu
-      Dim mnu As New MenuItem(Translations.gRM().LoadResString(10603))
+      Dim mnu As New Windows.Forms.MenuItem(Translations.gRM().LoadResString(10603))
       mnu.Enabled = nSelectedCells > 0
       AddHandler mnu.Click, Sub() CopySelectedCellsToClipboard()
       rcm.MenuItems.Add(mnu)
 
       'Paste mnu
-      mnu = New MenuItem(Translations.gRM().LoadResString(10604))
+      mnu = New Windows.Forms.MenuItem(Translations.gRM().LoadResString(10604))
       mnu.Enabled = mDataGridView.RowCount = 0 Or (nSelectedCells > 0 And nRowIndexWherePopupOpened >= 0)
       AddHandler mnu.Click, Sub() PasteRowsFromClipboard()
       rcm.MenuItems.Add(mnu)
@@ -1522,8 +1522,8 @@ Public Class CArray
 
       'here putting in the mapper menu item
       If Me.IsMappable And Me.ShowRightClickMapper And Not Me.IsFullScreen Then
-        rcm.MenuItems.Add(New MenuItem("-"))
-        Dim mnu_mapper As New MenuItem(Me.RightClickMapperCaption)
+        rcm.MenuItems.Add(New Windows.Forms.MenuItem("-"))
+        Dim mnu_mapper As New Windows.Forms.MenuItem(Me.RightClickMapperCaption)
         ' Mapping is offered only for exactly one row. Its ID is read now, so the menu item still
         ' points at that row after later edits.
         mnu_mapper.Enabled = lstRows.Count = 1
@@ -1543,17 +1543,17 @@ Public Class CArray
       If nSelectedCells > 0 And columnInstances.Exists(Function(x) x.Definition.DataType = ArrayColumnDataTypeEnum.OptionData) Then
         'Determine which enumeration columns are loaded and add them to the context popup menu:
         UpdateEnumColumns()
-        rcm.MenuItems.Add(New MenuItem("-"))
+        rcm.MenuItems.Add(New Windows.Forms.MenuItem("-"))
 
         For Each colInst As CArrayColumnInstance In columnInstances
           Dim colDef As CArrayColumnDefinition = colInst.Definition
           If colDef.DataType = ArrayColumnDataTypeEnum.OptionData Then
             Dim sCaption As String = Translations.gRM().ExpandTranslation(10614, colInst.Caption)
-            Dim mnuCol As New MenuItem(sCaption)
+            Dim mnuCol As New Windows.Forms.MenuItem(sCaption)
             rcm.MenuItems.Add(mnuCol)
 
             For Each capt As String In colDef.Captions
-              Dim mnu2 As New MenuItem(capt)
+              Dim mnu2 As New Windows.Forms.MenuItem(capt)
               mnuCol.MenuItems.Add(mnu2)
               ' Each choice writes its caption into every selected row of this option column.
               Dim iDestColInstanceIndex As Integer = colDef.InstanceIndex()
@@ -1569,22 +1569,22 @@ Public Class CArray
       End If
 
       If mRepeatingColumnDefinition IsNot Nothing Then
-        rcm.MenuItems.Add(New MenuItem("-"))
-        Dim mnu_columns As New MenuItem(mRepeatingColumnDefinition.RepeatingRightClickCaption)
+        rcm.MenuItems.Add(New Windows.Forms.MenuItem("-"))
+        Dim mnu_columns As New Windows.Forms.MenuItem(mRepeatingColumnDefinition.RepeatingRightClickCaption)
         AddHandler mnu_columns.Click, Sub() AllowUserToEditRepeatingColumns()
         rcm.MenuItems.Add(mnu_columns)
       End If
 
       'Delete mnu
-      rcm.MenuItems.Add(New MenuItem("-"))
-      Dim mnuDelete As New MenuItem(Translations.gRM().LoadResString(10605))
+      rcm.MenuItems.Add(New Windows.Forms.MenuItem("-"))
+      Dim mnuDelete As New Windows.Forms.MenuItem(Translations.gRM().LoadResString(10605))
       AddHandler mnuDelete.Click, Sub() DeleteAllRows_Prompt()
       rcm.MenuItems.Add(mnuDelete)
 
       'Full screen
       If Not IsFullScreen Then
-        rcm.MenuItems.Add(New MenuItem("-"))
-        Dim mnuFullScreen As New MenuItem(Translations.gRM().LoadResString(10814))
+        rcm.MenuItems.Add(New Windows.Forms.MenuItem("-"))
+        Dim mnuFullScreen As New Windows.Forms.MenuItem(Translations.gRM().LoadResString(10814))
         AddHandler mnuFullScreen.Click, Sub() GoFullScreen()
         rcm.MenuItems.Add(mnuFullScreen)
       End If

@@ -81,7 +81,7 @@ Public Class CDataFileContents
         Dim datafile As New CDataFileContents()
         Dim sSyntaxFilePath As String
 
-        If gnQuadMode = eQuadMode.gcnStandalone Then
+        If gnQuadMode = QuadModeEnum.gnSTANDALONE_MODE Then
             ' ensures correct NumberFormat
             SetAppINIFile(sINIFilePath)
         End If

@@ -22,7 +22,7 @@ Public MustInherit Class CExpressionToken
     Public Overridable Function EvaluateOperator(ByVal argStack As Stack(Of CExpressionToken)) As CExpressionToken
         Select Case Type
             'This should never make it here
-            Case ExpressionTokenType.NotAToken
+            Case ExpressionTokenType.Invalid
                 Throw New Exception("Invalid ExpressionToken Type: probably caused by error when expression tokenizing")
         End Select
         Return Me
@@ -34,7 +34,7 @@ Public MustInherit Class CExpressionToken
     Public Overridable Function GetVariableValue(ByVal symbolTable As ISymbolTable) As CExpressionToken
         Select Case Type
             'This should never make it here
-            Case ExpressionTokenType.NotAToken
+            Case ExpressionTokenType.Invalid
                 Throw New Exception("Invalid ExpressionToken Type: probably caused by error when expression tokenizing")
         End Select
         Return Me

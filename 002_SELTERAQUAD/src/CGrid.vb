@@ -778,7 +778,7 @@ Public Class CGrid
 
 						Dim sTemp As String = ManualRangeCheck(sProposedNewCellContents, nLower, nUpper, True,
 															   If(cellDef.DataType = GridCellDataTypeEnum.IntegerData,
-																  NumberTypeEnum.IntegerType, NumberTypeEnum.DoubleType))
+																  NumberTypeEnum.OnlyIntegers, NumberTypeEnum.IntegersAndReals))
 						If sTemp <> "" Then
 							sMessage = Me.Caption & vbCrLf & sSoftMessage & sTemp
 							Return CellValueValidityEnum.Invalid_DoesNotCauseException
@@ -1175,13 +1175,13 @@ Public Class CGrid
 		If (e.Button = System.Windows.Forms.MouseButtons.Right) Then
 
 			Dim objContextMenu As New ContextMenu()
-			Dim miSelectAll As New MenuItem(gRM().LoadResString(11300))
-			' Relaxed delegate conversion lets these parameterless Subs handle Click. The first
+			Dim miSelectAll As New Windows.Forms.MenuItem(gRM().LoadResString(11300))
+			' Lambdas let these parameterless Subs handle Click. The first
 			' item copies, the second pastes.
-			AddHandler miSelectAll.Click, AddressOf CopyAllCellsToClipboard
+			AddHandler miSelectAll.Click, Sub() CopyAllCellsToClipboard()
 			objContextMenu.MenuItems.Add(miSelectAll)
-			Dim mingCopyWholeTable As New MenuItem(gRM().LoadResString(11301))
-			AddHandler mingCopyWholeTable.Click, AddressOf PasteAllCellsFromClipboard
+			Dim mingCopyWholeTable As New Windows.Forms.MenuItem(gRM().LoadResString(11301))
+			AddHandler mingCopyWholeTable.Click, Sub() PasteAllCellsFromClipboard()
 			objContextMenu.MenuItems.Add(mingCopyWholeTable)
 
 			objContextMenu.Show(Me.mDataGridView, New Point(e.X, e.Y))

@@ -380,9 +380,9 @@ Public Class CTextMember
                 'check if the value lies within the allowed range 
                 Dim numberType As NumberTypeEnum
                 If Me.Style = CTextMemberStyle.gnINTEGER Then
-                    numberType = NumberTypeEnum.gnINTEGER
+                    numberType = NumberTypeEnum.OnlyIntegers
                 Else
-                    numberType = NumberTypeEnum.gnFLOAT
+                    numberType = NumberTypeEnum.IntegersAndReals
                 End If
                 sMessageOut = ManualRangeCheck(mcontrol.Text, minmid, maxmid, True, numberType)
                 'report an offending value

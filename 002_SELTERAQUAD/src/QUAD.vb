@@ -238,7 +238,7 @@ Public Module QUAD
       If ReadWriteINIBoolean(sSectionName, sItalicVariable, bItalicDefault, "") Then style = style Or FontStyle.Italic
       If ReadWriteINIBoolean(sSectionName, sBoldVariable, bBoldDefault, "") Then style = style Or FontStyle.Bold
       If ReadWriteINIBoolean(sSectionName, sUnderlineVariable, bUnderlineDefault, "") Then style = style Or FontStyle.Underline
-      Return New Font(gMainForm.Font.FontFamily, gMainForm.Font.Size + sizeIncrement, style)
+      Return New Font(gMainForm.Font.FontFamily, CSng(gMainForm.Font.Size + sizeIncrement), style)
 
    End Function
 

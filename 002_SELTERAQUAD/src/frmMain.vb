@@ -781,12 +781,12 @@ L0:
             If e.Button = MouseButtons.Right Then
                 Dim cm As New ContextMenu
 
-                Dim miAddSection As New MenuItem(gRM().LoadResString(10015))
+                Dim miAddSection As New Windows.Forms.MenuItem(gRM().LoadResString(10015))
                 AddHandler miAddSection.Click, AddressOf AddSection
                 cm.MenuItems.Add(miAddSection)
 
 
-                Dim miDeleteAllSections As New MenuItem(gRM().LoadResString(10016))
+                Dim miDeleteAllSections As New Windows.Forms.MenuItem(gRM().LoadResString(10016))
                 miDeleteAllSections.Enabled = RepeatingSectionManager.Sections.Count > 0
                 AddHandler miDeleteAllSections.Click, AddressOf DeleteAllSectionsWithPrompt
                 cm.MenuItems.Add(miDeleteAllSections)
@@ -843,7 +843,7 @@ L0:
             If e.Button = MouseButtons.Right Then
                 If Me.Section.Repeating Then
                     Dim cm As New ContextMenu
-                    Dim mi As New MenuItem(gRM().LoadResString(10017))
+                    Dim mi As New Windows.Forms.MenuItem(gRM().LoadResString(10017))
                     AddHandler mi.Click, AddressOf DeleteSection
                     cm.MenuItems.Add(mi)
                     cm.Show(TreeView, e.Location)
