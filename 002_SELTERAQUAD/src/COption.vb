@@ -293,7 +293,7 @@ Public Class COption
     If ValuesSource <> "" Then
 
       ' Save the caption currently displayed in the control
-      sCurrentCaption = mcbo.AccessibilityObject.Value
+      sCurrentCaption = mcbo.Text
 
       If bShowMessages Then mValuesSource.PromptUserToEnterValues(bUserEditedDropdownList)
 

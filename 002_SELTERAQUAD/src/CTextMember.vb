@@ -176,7 +176,7 @@ Public Class CTextMember
                 Throw New Exception("String value can only be used for string or file path or directory path members")
             Else
                 ' The control must already exist; this getter does not create it.
-                Dim sTextBoxValue As String = mcontrol.AccessibilityObject.Value
+                Dim sTextBoxValue As String = mcontrol.Text
                 If Style = CTextMemberStyle.gnDIRECTORY_PATH Then
                     'Add backslash to directory paths
                     sTextBoxValue = PathWithBackslash(sTextBoxValue)
@@ -203,7 +203,7 @@ Public Class CTextMember
             If Style <> CTextMemberStyle.gnFLOAT And Style <> CTextMemberStyle.gnINTEGER Then
                 Throw New Exception("Double value can only be used for numerical members")
             Else
-                Return Generic.StrictCDbl(mcontrol.AccessibilityObject.Value)
+                Return Generic.StrictCDbl(mcontrol.Text)
             End If
         End Get
 
@@ -224,7 +224,7 @@ Public Class CTextMember
             If Style <> CTextMemberStyle.gnINTEGER Then
                 Throw New Exception("Integer value can only be used for Integer members")
             Else
-                Return Generic.StrictCInt(mcontrol.AccessibilityObject.Value)
+                Return Generic.StrictCInt(mcontrol.Text)
             End If
         End Get
 
@@ -668,7 +668,7 @@ Public Class CTextMember
     ''' display member replaces the text in the edit box. DropDownClosed restores it.
     ''' </summary>
     Private Sub mcbo_DropDown(ByVal sender As Object, ByVal e As System.EventArgs) Handles mcbo.DropDown
-        mLastVal = mcbo.AccessibilityObject.Value
+        mLastVal = mcbo.Text
         Me.mcbo.DisplayMember = "Description"
         Generic.Combobox_OnDropDown_AutofitContents(mcbo)
     End Sub

@@ -311,8 +311,9 @@ Public Module Generic
 
     Public Function sAppExeName(Optional bRemoveVSHOSTWhenDebugging As Boolean = True) As String
 
-        ' Get name of the currently running process (excluding the extension)
-        Dim sName As String = Process.GetCurrentProcess.MainModule.FileName
+        ' Get name of the running program (excluding the extension): its entry assembly, since under
+        ' Mono the process's main module is the runtime itself
+        Dim sName As String = Assembly.GetEntryAssembly().Location
         sName = Path.GetFileNameWithoutExtension(sName)
 
         ' Remove any lingering .vshost extension, if present
