@@ -311,9 +311,9 @@ Public Module Generic
 
     Public Function sAppExeName(Optional bRemoveVSHOSTWhenDebugging As Boolean = True) As String
 
-        ' Get name of the running program (excluding the extension): its entry assembly, since under
-        ' Mono the process's main module is the runtime itself
-        Dim sName As String = Assembly.GetEntryAssembly().Location
+        ' Get name of the running program (excluding the extension), which under Mono is not the
+        ' process's main module (the runtime) but the first command-line argument
+        Dim sName As String = Environment.GetCommandLineArgs()(0)
         sName = Path.GetFileNameWithoutExtension(sName)
 
         ' Remove any lingering .vshost extension, if present

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+118d802cd77eaec7ffde7f7de4e444a08da71944"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+7d9fe67af9367a5e63607455670dc431bf3ac022"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
