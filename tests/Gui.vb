@@ -1,0 +1,127 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs the program as a user does, on a copy of the README example: the program sets its INI file
+''' once per process, so every test that starts it shares this copy.
+''' </summary>
+Friend Module Gui
+
+    Friend ReadOnly ExampleDir As String = CopyExample()
+
+    Private Function CopyExample() As String
+        Dim sSource As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "002_SELTERAQUAD", "example")
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "selteraquad-example-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        For Each sFile As String In Directory.GetFiles(sSource)
+            File.Copy(sFile, Path.Combine(sDir, Path.GetFileName(sFile)))
+        Next
+        Environment.CurrentDirectory = sDir
+        Return sDir
+    End Function
+
+    Friend Function ExamplePath(ByVal sName As String) As String
+        Return Path.Combine(ExampleDir, sName)
+    End Function
+
+    ''' <summary>
+    ''' Starts the program with the example INI and the given command-line arguments, and shows it.
+    ''' </summary>
+    Friend Function StartProgram(ParamArray args() As String) As frmMain
+        Dim lst As New List(Of String) From {"/ini=" & ExamplePath("example.ini")}
+        lst.AddRange(args)
+        Dim frm As frmMain = Program.CreateMainForm(lst.ToArray())
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    ''' <summary>
+    ''' Closes the program without its save prompt.
+    ''' </summary>
+    Friend Sub CloseProgram(ByVal frm As frmMain)
+        WithDialogs(Sub() frm.Close(), "No|OK", "No|OK", "No|OK")
+        frm.Dispose()
+    End Sub
+
+    Friend Function FindControls(Of T As Control)(ByVal parent As Control) As List(Of T)
+        Dim lst As New List(Of T)
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T Then lst.Add(CType(c, T))
+            lst.AddRange(FindControls(Of T)(c))
+        Next
+        Return lst
+    End Function
+
+    ''' <summary>
+    ''' Clicks the menu item whose text, without its "&amp;", is sText.
+    ''' </summary>
+    Friend Sub ClickMenu(ByVal frm As Form, ByVal sText As String)
+        For Each strip As MenuStrip In FindControls(Of MenuStrip)(frm)
+            For Each top As ToolStripMenuItem In strip.Items
+                For Each item As ToolStripItem In top.DropDownItems
+                    If item.Text.Replace("&", "") = sText Then
+                        item.PerformClick()
+                        Return
+                    End If
+                Next
+            Next
+        Next
+        Throw New ArgumentException("No menu item " & sText)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the action while answering, in turn, each dialog it opens: a message box by the first
+    ''' button named in the answer ("No|OK" clicks No, or else OK), a file dialog by the path after
+    ''' "file:". Returns the dialogs' texts; a dialog with none of the buttons is closed and noted.
+    ''' </summary>
+    Friend Function WithDialogs(ByVal action As Action, ParamArray answers() As String) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim nAnswer As Integer = 0
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick,
+            Sub()
+                For Each frm As Form In Application.OpenForms
+                    If frm.Modal AndAlso frm.Visible Then
+                        timer.Stop()
+                        Answer(frm, If(nAnswer < answers.Length, answers(nAnswer), "(no answer)"), texts)
+                        nAnswer += 1
+                        timer.Start()
+                        Exit For
+                    End If
+                Next
+            End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+        Return texts
+    End Function
+
+    Private Sub Answer(ByVal frm As Form, ByVal sAnswer As String, ByVal texts As List(Of String))
+        Dim field As FieldInfo = frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        texts.Add(If(field Is Nothing, frm.Text, CStr(field.GetValue(frm))))
+        If sAnswer.StartsWith("file:") Then
+            FindControls(Of ComboBox)(frm).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = sAnswer.Substring(5)
+            CType(frm.AcceptButton, Button).PerformClick()
+        Else
+            Dim buttons As List(Of Button) = FindControls(Of Button)(frm)
+            For Each sButton As String In sAnswer.Split("|"c)
+                For Each btn As Button In buttons
+                    If btn.Text.Replace("&", "") = sButton Then
+                        btn.PerformClick()
+                        Return
+                    End If
+                Next
+            Next
+            texts.Add("No button " & sAnswer)
+            buttons.First().PerformClick()
+        End If
+    End Sub
+
+End Module
