@@ -3,7 +3,11 @@
 ''' </summary>
 Public Class DataFileTests
 
+    ''' <summary>
+    ''' A program using the classes directly runs them in API mode.
+    ''' </summary>
     Private Shared Function DataPath(ByVal sName As String) As String
+        QUAD.gnQuadMode = QUAD.QuadModeEnum.gnAPI_MODE
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", sName)
     End Function
 
