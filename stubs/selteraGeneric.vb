@@ -210,12 +210,23 @@ Namespace selteraGeneric
 
     End Class
 
-    ' Excel is not on this machine: the file is handed to the Excel.Application stand-in.
     Public Class SystemUtilities
 
+        ' Excel is not on this machine: a plain stand-in window shows the file as a table, its fields
+        ' split at the delimiter.
         Public Sub OpenInExcel(ByVal sFile As String, ByVal sFieldDelimiter As String, ByVal bUSFormat As Boolean,
                                ByVal bSuppressWarning As Boolean, ByVal bUseINIFile As Boolean, ByVal nWindowState As VBRUN.FormWindowStateConstants)
-            CreateObject("Excel.Application").Open(sFile)
+            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False}
+            For Each sLine As String In File.ReadAllLines(sFile)
+                Dim fields() As String = sLine.Split(New String() {sFieldDelimiter}, StringSplitOptions.None)
+                While grid.ColumnCount < fields.Length
+                    grid.Columns.Add("C" & grid.ColumnCount, ChrW(AscW("A"c) + grid.ColumnCount Mod 26))
+                End While
+                grid.Rows.Add(fields)
+            Next
+            Dim frm As New Form With {.Text = "Excel - " & Path.GetFileName(sFile), .Width = 600, .Height = 400, .WindowState = CType(nWindowState, FormWindowState)}
+            frm.Controls.Add(grid)
+            frm.Show()
         End Sub
 
     End Class
