@@ -46,6 +46,21 @@ Friend Module Gui
         frm.Dispose()
     End Sub
 
+    Friend Function FindControl(Of T As Control)(ByVal parent As Control, ByVal sName As String) As T
+        Return CType(parent.Controls.Find(sName, True).Single(), T)
+    End Function
+
+    ''' <summary>
+    ''' Waits up to five seconds for a file that another process writes.
+    ''' </summary>
+    Friend Function WaitForFile(ByVal sPath As String) As Boolean
+        For i As Integer = 1 To 50
+            If File.Exists(sPath) Then Return True
+            Threading.Thread.Sleep(100)
+        Next
+        Return False
+    End Function
+
     Friend Function FindControls(Of T As Control)(ByVal parent As Control) As List(Of T)
         Dim lst As New List(Of T)
         For Each c As Control In parent.Controls
@@ -62,7 +77,7 @@ Friend Module Gui
         For Each strip As MenuStrip In FindControls(Of MenuStrip)(frm)
             For Each top As ToolStripMenuItem In strip.Items
                 For Each item As ToolStripItem In top.DropDownItems
-                    If item.Text.Replace("&", "") = sText Then
+                    If item.Text IsNot Nothing AndAlso item.Text.Replace("&", "") = sText Then
                         item.PerformClick()
                         Return
                     End If
@@ -75,9 +90,10 @@ Friend Module Gui
     ''' <summary>
     ''' Runs the action while answering, in turn, each dialog it opens: a message box by the first
     ''' button named in the answer ("No|OK" clicks No, or else OK), a file dialog by the path after
-    ''' "file:". Returns the dialogs' texts; a dialog with none of the buttons is closed and noted.
+    ''' "file:", any other form by an Action(Of Form). Returns the dialogs' texts; a dialog with none
+    ''' of the buttons is closed and noted.
     ''' </summary>
-    Friend Function WithDialogs(ByVal action As Action, ParamArray answers() As String) As List(Of String)
+    Friend Function WithDialogs(ByVal action As Action, ParamArray answers() As Object) As List(Of String)
         Dim texts As New List(Of String)
         Dim nAnswer As Integer = 0
         Dim timer As New Timer With {.Interval = 50}
@@ -103,10 +119,13 @@ Friend Module Gui
         Return texts
     End Function
 
-    Private Sub Answer(ByVal frm As Form, ByVal sAnswer As String, ByVal texts As List(Of String))
+    Private Sub Answer(ByVal frm As Form, ByVal objAnswer As Object, ByVal texts As List(Of String))
         Dim field As FieldInfo = frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         texts.Add(If(field Is Nothing, frm.Text, CStr(field.GetValue(frm))))
-        If sAnswer.StartsWith("file:") Then
+        Dim sAnswer As String = TryCast(objAnswer, String)
+        If sAnswer Is Nothing Then
+            CType(objAnswer, [Delegate]).DynamicInvoke(frm)
+        ElseIf sAnswer.StartsWith("file:") Then
             FindControls(Of ComboBox)(frm).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = sAnswer.Substring(5)
             CType(frm.AcceptButton, Button).PerformClick()
         Else

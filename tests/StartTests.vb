@@ -27,7 +27,7 @@ Public Class StartTests
             Assert.Contains("Sources", captions)
             Assert.Contains("Receptors", captions)
             Assert.NotNull(TextBoxWith(frm, "Example site"))
-            Assert.Equal(New String() {"File", "Help"}, FindControls(Of MenuStrip)(frm).Single().Items.Cast(Of ToolStripItem).Select(Function(i) i.Text.Replace("&", "")).ToArray())
+            Assert.Equal(New String() {"File", "Tools", "Help"}, FindControls(Of MenuStrip)(frm).Single().Items.Cast(Of ToolStripItem).Select(Function(i) i.Text.Replace("&", "")).ToArray())
         Finally
             CloseProgram(frm)
         End Try
