@@ -1,6 +1,8 @@
 ' Stand-in for the GIS mapper program, which is another program that cannot be had here. Its proxy
 ' opens a small window on a thread of its own that lists the application's layers and their items,
-' lists them again when the data change, marks the selected layer and shows one item's details.
+' lists them again when told of a change or when a layer reports changed data (checked each second),
+' marks the selected layer and shows one item's details. It closes once the program it serves has
+' no window open but mappers.
 Imports SELTERAMapper
 
 Namespace SELTERAMapperProxy
@@ -22,8 +24,15 @@ Namespace SELTERAMapperProxy
         Private mLayers As ListBox
         Private mInfo As Label
         Private mnHWnd As Integer
+        Private mnListing As Integer
 
-        ' The text the window shows: one line per layer, in the application's order, then its items.
+        ' The application handed to Show, and the text the window shows: one line per layer, in the
+        ' application's order, then its items.
+        Public ReadOnly Property Application As IApplication
+            Get
+                Return mApplication
+            End Get
+        End Property
         Public ReadOnly Property Lines As New List(Of String)
         Public Property SelectedLayerType As Short = -1
         Public Property InfoText As String = ""
@@ -34,14 +43,17 @@ Namespace SELTERAMapperProxy
                 Dim ready As New Threading.ManualResetEvent(False)
                 Dim t As New Threading.Thread(
                     Sub()
-                        mForm = New Form With {.Text = "Mapper - " & objApplication.DisplayName(), .Width = 500, .Height = 400}
+                        mForm = New Form With {.Text = "Mapper - " & objApplication.DisplayName(), .Width = 500, .Height = 400, .Tag = Me}
                         mInfo = New Label With {.Dock = DockStyle.Bottom, .Height = 60}
                         mLayers = New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
                         mForm.Controls.Add(mLayers)
                         mForm.Controls.Add(mInfo)
                         mnHWnd = mForm.Handle.ToInt32()
                         AddHandler mForm.Shown, Sub() ready.Set()
-                        Application.Run(mForm)
+                        Dim timer As New Timer With {.Interval = 1000}
+                        AddHandler timer.Tick, AddressOf Poll
+                        timer.Start()
+                        Windows.Forms.Application.Run(mForm)
                     End Sub)
                 t.SetApartmentState(Threading.ApartmentState.STA)
                 t.IsBackground = True
@@ -73,6 +85,32 @@ Namespace SELTERAMapperProxy
                              mLayers.Items.Clear()
                              mLayers.Items.AddRange(newLines.ToArray())
                          End Sub)
+        End Sub
+
+        Private Sub Poll(ByVal sender As Object, ByVal e As EventArgs)
+            If Windows.Forms.Application.OpenForms.Cast(Of Form).All(Function(f) TypeOf f.Tag Is ProxyClass) Then
+                CType(sender, Timer).Stop()
+                mForm.Close()
+                Return
+            End If
+            Dim names As Array = Nothing, types As Array = Nothing
+            mApplication.GetLayerNames(names, types)
+            For Each nType As Short In types
+                If mApplication.GetLayer(nType).DataChanged() Then
+                    ' Listing waits for the program's own thread, so it runs on another one, one at a time.
+                    If Threading.Interlocked.Exchange(mnListing, 1) = 0 Then
+                        Threading.ThreadPool.QueueUserWorkItem(
+                            Sub()
+                                Try
+                                    OnDataChanged()
+                                Finally
+                                    mnListing = 0
+                                End Try
+                            End Sub)
+                    End If
+                    Return
+                End If
+            Next
         End Sub
 
         Private Shared Function ItemText(ByVal it As SELTERALayerItem) As String

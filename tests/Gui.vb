@@ -39,12 +39,36 @@ Friend Module Gui
     End Function
 
     ''' <summary>
-    ''' Closes the program without its save prompt.
+    ''' Closes the program without its save prompt, and waits for its mapper to follow.
     ''' </summary>
     Friend Sub CloseProgram(ByVal frm As frmMain)
         WithDialogs(Sub() frm.Close(), "No|OK", "No|OK", "No|OK")
         frm.Dispose()
+        For i As Integer = 1 To 60
+            If Not Application.OpenForms.Cast(Of Form).Any(Function(f) TypeOf f.Tag Is SELTERAMapperProxy.ProxyClass) Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
     End Sub
+
+    ''' <summary>
+    ''' Clicks the tree node with the given text, as the mouse does.
+    ''' </summary>
+    Friend Sub ClickNode(ByVal frm As Form, ByVal sText As String, Optional ByVal button As MouseButtons = MouseButtons.Left)
+        Dim tree As TreeView = FindControls(Of TreeView)(frm).Single()
+        Dim node As TreeNode = AllNodes(tree.Nodes).First(Function(n) n.Text = sText)
+        tree.SelectedNode = node
+        GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tree, New Object() {New TreeNodeMouseClickEventArgs(node, button, 1, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    Friend Function AllNodes(ByVal nodes As TreeNodeCollection) As List(Of TreeNode)
+        Dim lst As New List(Of TreeNode)
+        For Each node As TreeNode In nodes
+            lst.Add(node)
+            lst.AddRange(AllNodes(node.Nodes))
+        Next
+        Return lst
+    End Function
 
     Friend Function FindControl(Of T As Control)(ByVal parent As Control, ByVal sName As String) As T
         Return CType(parent.Controls.Find(sName, True).Single(), T)

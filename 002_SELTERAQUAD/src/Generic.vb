@@ -78,7 +78,12 @@ Public Module Generic
         Next
 
         For Each frm As Form In Application.OpenForms
-            hWndPopup = GetWindow(frm.Handle, GW_ENABLEDPOPUP)
+            Try
+                hWndPopup = GetWindow(frm.Handle, GW_ENABLEDPOPUP)
+            Catch ex As TypeLoadException
+                ' Without user32 (under Mono) no popup of another thread can be seen.
+                Return False
+            End Try
             ' With GW_ENABLEDPOPUP, GetWindow returns the form's own handle when the form owns no
             ' enabled popup, so that case and zero are both excluded. A popup that is itself one
             ' of the open forms does not count either.

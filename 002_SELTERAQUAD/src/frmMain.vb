@@ -64,6 +64,7 @@ Public Class frmMain
                 mMapper.Dispose()
                 mMapper = Nothing
             End If
+            mobjApplication = Nothing  'The next main form of this process maps its own data
             PurgeRM()  'Reset global translation object so we free up resources
             IsShowing = False
         End If
