@@ -24,7 +24,36 @@ Public Class DataFileTests
         Assert.True(objFile.IsValid(sMessage, Nothing), sMessage)
         Dim sOut As String = Path.GetTempFileName()
         objFile.WriteDataToFile(sOut)
-        Assert.Equal(New String() {"API TEST FILE", " ", "RUN", "Y", "First", "4.000000000000000E+001", "2", "U"}, File.ReadAllLines(sOut))
+        Assert.Equal(New String() {"API TEST FILE", " ", "RUN", "First", "4.000000000000000E+001", "2", "U", " ", "EXTRA", "Y", "3.000000000000000E+000"}, File.ReadAllLines(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub DisabledMembersAndSwitchedOffSectionsAreLeftOut()
+        Dim objFile As CDataFileContents = CDataFileContents.GetDataFile(DataPath("api.ini"), DataPath("api.dat"))
+        Dim sOut As String = Path.GetTempFileName()
+        objFile.GetMember("EXTRA", "UseDepth").CurrentBooleanValue = False
+        objFile.WriteDataToFile(sOut)
+        Assert.Equal(New String() {" ", "EXTRA", "N"}, File.ReadAllLines(sOut).Skip(7).ToArray())
+        objFile.GetSection("EXTRA").SwitchedOn = False
+        objFile.WriteDataToFile(sOut)
+        Assert.Equal(7, File.ReadAllLines(sOut).Length)
+    End Sub
+
+    <Fact>
+    Public Sub OlderHeaderIsUpgradedAndUnknownHeaderRefused()
+        Dim objFile As CDataFileContents = CDataFileContents.GetDataFile(DataPath("api.ini"))
+        Dim sOld As String = Path.GetTempFileName()
+        File.WriteAllLines(sOld, New String() {"API TEST FILE V0"}.Concat(File.ReadAllLines(DataPath("api.dat")).Skip(1)))
+        Dim bCancelled As Boolean
+        Dim texts As List(Of String) = WithDialogs(Sub() objFile.ReadDataFromFile(sOld, True, bCancelled), "Yes")
+        Assert.Equal("This data file is in an older format. Upgrade it to the current format?", Assert.Single(texts))
+        Assert.False(bCancelled)
+        Assert.True(objFile.IsDirty())
+        Assert.Equal("First", objFile.GetMember("RUN", "Title").CurrentStringValue)
+
+        File.WriteAllLines(sOld, New String() {"SOME OTHER FILE"})
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() objFile.ReadDataFromFile(sOld, True, bCancelled))
+        Assert.Contains("is not the expected ""API TEST FILE""", ex.Message)
     End Sub
 
     <Fact>

@@ -51,13 +51,21 @@ Friend Module Gui
     End Sub
 
     ''' <summary>
-    ''' Clicks the tree node with the given text, as the mouse does.
+    ''' Clicks (or double-clicks) the tree node with the given text, as the mouse does.
     ''' </summary>
-    Friend Sub ClickNode(ByVal frm As Form, ByVal sText As String, Optional ByVal button As MouseButtons = MouseButtons.Left)
+    Friend Sub ClickNode(ByVal frm As Form, ByVal sText As String, Optional ByVal nClicks As Integer = 1)
         Dim tree As TreeView = FindControls(Of TreeView)(frm).Single()
         Dim node As TreeNode = AllNodes(tree.Nodes).First(Function(n) n.Text = sText)
         tree.SelectedNode = node
-        GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tree, New Object() {New TreeNodeMouseClickEventArgs(node, button, 1, 0, 0)})
+        GetType(TreeView).GetMethod(If(nClicks = 2, "OnNodeMouseDoubleClick", "OnNodeMouseClick"), BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tree, New Object() {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, nClicks, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' Clicks a control as the mouse does.
+    ''' </summary>
+    Friend Sub ClickControl(ByVal ctl As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, New Object() {EventArgs.Empty})
         Application.DoEvents()
     End Sub
 

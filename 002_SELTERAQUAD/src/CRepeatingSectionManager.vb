@@ -483,10 +483,10 @@ Public Class CRepeatingSectionManager
     End Sub
     '=========================================================================================================
     Private Sub SetEditDeleteEnabledDisabled()
-        ' Edit and Delete act on the grid's current row, so they are enabled only while one
-        ' exists.
-        mcmdDelete.Enabled = (mDataGridView.CurrentRow IsNot Nothing)
-        mcmdEdit.Enabled = (mDataGridView.CurrentRow IsNot Nothing)
+        ' Edit and Delete act on the grid's current row, so they are enabled only while there are
+        ' rows (under Mono a grid that has not been shown yet has no current row).
+        mcmdDelete.Enabled = (mDataGridView.RowCount > 0)
+        mcmdEdit.Enabled = (mDataGridView.RowCount > 0)
     End Sub
 
     Dim WithEvents mcmdDelete As New Button_RequireAltForMnemonic
