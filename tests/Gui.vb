@@ -127,15 +127,15 @@ Friend Module Gui
     ''' </summary>
     Friend Function WithDialogs(ByVal action As Action, ParamArray answers() As Object) As List(Of String)
         Dim texts As New List(Of String)
-        Dim nAnswer As Integer = 0
+        Dim answered As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick,
             Sub()
                 For Each frm As Form In Application.OpenForms
-                    If frm.Modal AndAlso frm.Visible Then
+                    If frm.Modal AndAlso frm.Visible AndAlso Not answered.Contains(frm) Then
                         timer.Stop()
-                        Answer(frm, If(nAnswer < answers.Length, answers(nAnswer), "(no answer)"), texts)
-                        nAnswer += 1
+                        Answer(frm, If(answered.Count < answers.Length, answers(answered.Count), "(no answer)"), texts)
+                        answered.Add(frm)
                         timer.Start()
                         Exit For
                     End If
@@ -156,7 +156,8 @@ Friend Module Gui
         texts.Add(If(field Is Nothing, frm.Text, CStr(field.GetValue(frm))))
         Dim sAnswer As String = TryCast(objAnswer, String)
         If sAnswer Is Nothing Then
-            CType(objAnswer, [Delegate]).DynamicInvoke(frm)
+            ' Run after this tick, so that dialogs the action opens are answered in turn.
+            frm.BeginInvoke(CType(objAnswer, [Delegate]), frm)
         ElseIf sAnswer.StartsWith("file:") Then
             FindControls(Of ComboBox)(frm).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = sAnswer.Substring(5)
             CType(frm.AcceptButton, Button).PerformClick()

@@ -1,0 +1,170 @@
+Imports System.Windows.Forms
+
+''' <summary>
+''' Arrays, repeating array columns and grids in the running program.
+''' </summary>
+Public Class ArrayGridTests
+
+    Private Shared Function VisibleGrid(ByVal frm As Form) As DataGridView
+        Return FindControls(Of DataGridView)(frm).First(Function(g) g.Visible)
+    End Function
+
+    Private Shared Function VisibleButton(ByVal frm As Form, ByVal sTag As String) As Button
+        Return FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso CStr(b.Tag) = sTag)
+    End Function
+
+    Private Shared Function SavedLines(ByVal frm As frmMain) As String()
+        Assert.Empty(WithDialogs(Sub() ClickMenu(frm, "Save")))
+        Return File.ReadAllLines(SELTERA.QUAD.Globals.gsCurrentFilePath)
+    End Function
+
+    Private Shared Function CopyOfExample(ByVal sName As String) As String
+        Dim sFile As String = ExamplePath(sName)
+        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Return sFile
+    End Function
+
+    <Fact>
+    Public Sub RowsAddedAndDeletedUpToMaxEntries()
+        Dim frm As frmMain = StartProgram(CopyOfExample("rows.dat"))
+        Try
+            ClickNode(frm, "Sources")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            For i As Integer = 3 To 10
+                VisibleButton(frm, "Add a row").PerformClick()
+            Next
+            Assert.Equal(10, grid.RowCount)
+            Dim texts As List(Of String) = WithDialogs(Sub() VisibleButton(frm, "Add a row").PerformClick(), "OK")
+            Assert.Equal("No more than 10 rows are allowed.", Assert.Single(texts))
+
+            grid.ClearSelection()
+            For i As Integer = 2 To 9
+                grid.Rows(i).Cells(0).Selected = True
+            Next
+            VisibleButton(frm, "Delete the selected rows").PerformClick()
+            grid.Rows(1).Cells(0).Value = "Chimney"
+            Dim lines As String() = SavedLines(frm)
+            Dim n As Integer = Array.IndexOf(lines, "SOURCES")
+            Assert.Equal(New String() {"Y", "2", "Stack A"}, lines.Skip(n + 1).Take(3).ToArray())
+            Assert.Equal("Chimney", lines(n + 9))
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InvalidCellsStopTheSave()
+        Dim sFile As String = CopyOfExample("cells.dat")
+        Dim frm As frmMain = StartProgram(sFile)
+        Try
+            ClickNode(frm, "Sources")
+            VisibleGrid(frm).Rows(0).Cells(1).Value = "abc"
+            Dim texts As List(Of String) = WithDialogs(Sub() ClickMenu(frm, "Save"), "OK")
+            Assert.EndsWith("The value must be a number.", Assert.Single(texts))
+            VisibleGrid(frm).Rows(0).Cells(1).Value = "100"
+
+            ClickNode(frm, "Domain")
+            VisibleGrid(frm).Rows(0).Cells(2).Value = "200000"
+            texts = WithDialogs(Sub() ClickMenu(frm, "Save"), "OK")
+            Assert.Contains("greater than the maximum of 100000", Assert.Single(texts))
+            Assert.Equal(File.ReadAllLines(ExamplePath("example.dat")), File.ReadAllLines(sFile))
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RenamedSourceFollowsIntoOption()
+        Dim frm As frmMain = StartProgram(CopyOfExample("rename.dat"))
+        Try
+            ClickNode(frm, "Sources")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            ' A value pasted into one cell renames that entry.
+            Clipboard.SetText("Stack B")
+            grid.ClearSelection()
+            grid.CurrentCell = grid.Rows(0).Cells(0)
+            grid.Rows(0).Cells(0).Selected = True
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            Dim lines As String() = SavedLines(frm)
+            Assert.Equal("Stack B", lines(Array.IndexOf(lines, "CHOICES") + 2))
+
+            ' Deleting the entry empties the option, which must then be chosen again.
+            grid.ClearSelection()
+            grid.Rows(0).Cells(0).Selected = True
+            VisibleButton(frm, "Delete the selected rows").PerformClick()
+            Dim texts As List(Of String) = WithDialogs(Sub() ClickMenu(frm, "Save"), "OK")
+            Assert.EndsWith("Choose one of the options.", Assert.Single(texts))
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RepeatingColumnsEditedInTheirDialog()
+        Dim frm As frmMain = StartProgram(CopyOfExample("years.dat"))
+        Try
+            ClickNode(frm, "Emissions")
+            WithDialogs(Sub() FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso b.Text = "Years...").PerformClick(),
+                New Action(Of Form)(
+                    Sub(dlg As Form)
+                        Dim ids As DataGridView = FindControl(Of DataGridView)(dlg, "mDataGridView")
+                        ids.Rows(0).Cells(0).Value = "Y2019"
+                        ids.CurrentCell = ids.Rows(1).Cells(0)
+                        FindControl(Of Button)(dlg, "cmdDelete").PerformClick()
+                        FindControl(Of Button)(dlg, "cmdNew").PerformClick()
+                        FindControl(Of Button)(dlg, "cmdOK").PerformClick()
+                    End Sub), "OK")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            Assert.Equal(New String() {"Pollutant", "Y2019", "Year"}, grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.HeaderText).ToArray())
+            Dim lines As String() = SavedLines(frm)
+            Dim n As Integer = Array.IndexOf(lines, "EMISSIONS")
+            Assert.Equal(New String() {"Y", "2", "2", "Pollutant,Y2019,Year", "NOX,1.500000000000000E+000,0.000000000000000E+000"}, lines.Skip(n + 1).Take(5).ToArray())
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FullScreenAndBack()
+        Dim frm As frmMain = StartProgram(ExamplePath("example.dat"))
+        Try
+            ClickNode(frm, "Sources")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            Dim popout As Control = FindControls(Of PopoutButtonControl)(frm).First(Function(p) p.Visible)
+            Dim texts As List(Of String) = WithDialogs(Sub() ClickControl(popout),
+                New Action(Of Form)(
+                    Sub(dlg As Form)
+                        Assert.Same(dlg, grid.FindForm())
+                        FindControls(Of Button)(dlg).Single(Function(b) b.Text = "Close full screen").PerformClick()
+                    End Sub))
+            Assert.Equal("Full screen", Assert.Single(texts))
+            Assert.Same(frm, grid.FindForm())
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CellsCopiedAndPasted()
+        Dim frm As frmMain = StartProgram(CopyOfExample("paste.dat"))
+        Try
+            ClickNode(frm, "Emissions")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            Dim keyDown = GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            grid.ClearSelection()
+            grid.Rows(0).Cells(1).Selected = True
+            grid.Rows(0).Cells(2).Selected = True
+            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.C Or Keys.Control)})
+            Assert.Equal("1.5" & vbTab & "1.25", Clipboard.GetText().TrimEnd())
+            grid.ClearSelection()
+            grid.CurrentCell = grid.Rows(1).Cells(1)
+            grid.Rows(1).Cells(1).Selected = True
+            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            Assert.Equal("1.5", CStr(grid.Rows(1).Cells(1).Value))
+            Assert.Equal("1.25", CStr(grid.Rows(1).Cells(2).Value))
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+End Class
