@@ -18,12 +18,6 @@ Public Class ArrayGridTests
         Return File.ReadAllLines(SELTERA.QUAD.Globals.gsCurrentFilePath)
     End Function
 
-    Private Shared Function CopyOfExample(ByVal sName As String) As String
-        Dim sFile As String = ExamplePath(sName)
-        File.Copy(ExamplePath("example.dat"), sFile, True)
-        Return sFile
-    End Function
-
     <Fact>
     Public Sub RowsAddedAndDeletedUpToMaxEntries()
         Dim frm As frmMain = StartProgram(CopyOfExample("rows.dat"))

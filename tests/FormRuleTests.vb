@@ -6,10 +6,6 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class FormRuleTests
 
-    Private Shared Function TextBoxWith(ByVal frm As Form, ByVal sText As String) As TextBox
-        Return FindControls(Of TextBox)(frm).First(Function(t) t.Text = sText)
-    End Function
-
     <Fact>
     Public Sub MembersFollowTheirEnablingRules()
         Dim frm As frmMain = StartProgram(ExamplePath("example.dat"))
@@ -39,8 +35,7 @@ Public Class FormRuleTests
 
     <Fact>
     Public Sub SectionSwitchIsSaved()
-        Dim sFile As String = ExamplePath("notes.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("notes.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             ClickNode(frm, "Notes", 2)

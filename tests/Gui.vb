@@ -27,6 +27,19 @@ Friend Module Gui
     End Function
 
     ''' <summary>
+    ''' A copy of the example data file, for a test that saves.
+    ''' </summary>
+    Friend Function CopyOfExample(ByVal sName As String) As String
+        Dim sFile As String = ExamplePath(sName)
+        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Return sFile
+    End Function
+
+    Friend Function TextBoxWith(ByVal frm As Form, ByVal sText As String) As TextBox
+        Return FindControls(Of TextBox)(frm).FirstOrDefault(Function(t) t.Text = sText)
+    End Function
+
+    ''' <summary>
     ''' Starts the program with the example INI and the given command-line arguments, and shows it.
     ''' </summary>
     Friend Function StartProgram(ParamArray args() As String) As frmMain

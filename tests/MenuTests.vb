@@ -62,7 +62,7 @@ Public Class MenuTests
             Assert.Equal(2, GetIntegerFromINI(ExamplePath("example.ini"), "ViewOutputSetup", "ViewerType"))
             Assert.Equal("/bin/true", GetStringFromINI(ExamplePath("example.ini"), "ViewOutputSetup", "UserViewer"))
             ClickMenu(frm, "New...")
-            Assert.True(FindControls(Of TextBox)(frm).Any(Function(t) t.Text = "Template site"))
+            Assert.NotNull(TextBoxWith(frm, "Template site"))
         Finally
             SetPreferences(frm, "rbnViewPreferenceExcel", "", "")
             CloseProgram(frm)
@@ -71,8 +71,7 @@ Public Class MenuTests
 
     <Fact>
     Public Sub ViewFileInUserViewerAndExcel()
-        Dim sFile As String = ExamplePath("view.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("view.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             SetPreferences(frm, "rbnViewPreferenceOther", CopyingViewer(), "")
@@ -91,15 +90,14 @@ Public Class MenuTests
 
     <Fact>
     Public Sub CommandLinesExpandAndRun()
-        Dim sFile As String = ExamplePath("command.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("command.dat")
         File.Delete(sFile & ".bak")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             ' Disabled until the file with the other extension exists.
             Assert.False(ToolsItem(frm, "Copy strings beside data").Enabled)
             ' Prompts to save the edited data first, then copies the saved file.
-            FindControls(Of TextBox)(frm).First(Function(t) t.Text = "Example site").Text = "Backed up"
+            TextBoxWith(frm, "Example site").Text = "Backed up"
             Dim texts As List(Of String) = WithDialogs(Sub() ClickMenu(frm, "Back up data file"), "OK|Yes")
             Assert.Contains("command.dat first?", Assert.Single(texts))
             Assert.True(WaitForFile(sFile & ".bak"))
@@ -120,7 +118,7 @@ Public Class MenuTests
         Dim texts As List(Of String) = WithDialogs(Sub() ClickMenu(frm, "About..."), "OK")
         Assert.StartsWith("Site Model", Assert.Single(texts))
 
-        FindControls(Of TextBox)(frm).First(Function(t) t.Text = "Example site").Text = "Unsaved"
+        TextBoxWith(frm, "Example site").Text = "Unsaved"
         texts = WithDialogs(Sub() ClickMenu(frm, "Exit"), "Cancel")
         Assert.Contains("before closing?", Assert.Single(texts))
         Assert.True(frm.Visible)

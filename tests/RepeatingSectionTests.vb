@@ -12,8 +12,7 @@ Public Class RepeatingSectionTests
 
     <Fact>
     Public Sub AddRenameDeleteFollowThrough()
-        Dim sFile As String = ExamplePath("receptors.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("receptors.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             ClickNode(frm, "School")
@@ -47,8 +46,7 @@ Public Class RepeatingSectionTests
 
     <Fact>
     Public Sub MaxEntriesAndDuplicateIDsAreRefused()
-        Dim sFile As String = ExamplePath("duplicates.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("duplicates.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             ClickNode(frm, "Receptors")

@@ -6,10 +6,6 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class StartTests
 
-    Private Shared Function TextBoxWith(ByVal frm As Form, ByVal sText As String) As TextBox
-        Return FindControls(Of TextBox)(frm).FirstOrDefault(Function(t) t.Text = sText)
-    End Function
-
     <Fact>
     Public Sub StartShowsTreeAndData()
         Dim frm As frmMain = StartProgram(ExamplePath("example.dat"))
@@ -62,8 +58,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub SaveAndSaveAsWriteTheEditedValue()
-        Dim sFile As String = ExamplePath("saved.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("saved.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             TextBoxWith(frm, "Example site").Text = "Edited site"
@@ -81,8 +76,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub InvalidValueStopsSave()
-        Dim sFile As String = ExamplePath("invalid.dat")
-        File.Copy(ExamplePath("example.dat"), sFile, True)
+        Dim sFile As String = CopyOfExample("invalid.dat")
         Dim frm As frmMain = StartProgram(sFile)
         Try
             TextBoxWith(frm, "3").Text = "99"

@@ -25,7 +25,7 @@ Public Class SubscreenTests
         Assert.EndsWith(" - Host's data", frm.Text)
         Assert.False(frm.DataChanged)
 
-        FindControls(Of TextBox)(frm).First(Function(t) t.Text = "Example site").Text = "Host edit"
+        TextBoxWith(frm, "Example site").Text = "Host edit"
         ClickMenu(frm, "Save")
         CloseProgram(frm)
 
