@@ -119,6 +119,29 @@ Public Class ArrayGridTests
     End Sub
 
     <Fact>
+    Public Sub BrowseAndDateCells()
+        Dim frm As frmMain = StartProgram(CopyOfExample("cells2.dat"))
+        Try
+            ClickNode(frm, "Sources")
+            Dim grid As DataGridView = VisibleGrid(frm)
+            ' The browse button follows the path column.
+            WithDialogs(Sub() GetType(DataGridView).GetMethod("OnCellClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, New Object() {New DataGridViewCellEventArgs(6, 1)}),
+                        "file:" & ExamplePath("interp.igp"))
+            Assert.Equal(ExamplePath("interp.igp"), CStr(grid.Rows(1).Cells(5).Value))
+
+            grid.CurrentCell = grid.Rows(1).Cells(4)
+            grid.BeginEdit(True)
+            CType(grid.EditingControl, DateTimePicker).Value = New Date(2022, 7, 9)
+            grid.EndEdit()
+            Dim lines As String() = SavedLines(frm)
+            Dim n As Integer = Array.IndexOf(lines, "SOURCES")
+            Assert.Equal(New String() {"2022,7,9", "PATH = """ & ExamplePath("interp.igp") & """"}, lines.Skip(n + 13).Take(2).ToArray())
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FullScreenAndBack()
         Dim frm As frmMain = StartProgram(ExamplePath("example.dat"))
         Try

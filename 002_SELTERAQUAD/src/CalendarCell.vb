@@ -19,8 +19,10 @@ Public Class CalendarCell
     End Sub
 
     Public Overrides Sub InitializeEditingControl(ByVal rowIndex As Integer, ByVal initialFormattedValue As Object, ByVal dataGridViewCellStyle As DataGridViewCellStyle)
-        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        ' The text-box cell's own set-up is skipped: under Mono it puts a text box in the calendar's
+        ' place, and it does not give the calendar its grid.
         Dim ctl As CalendarEditingControl = DirectCast(DataGridView.EditingControl, CalendarEditingControl)
+        ctl.EditingControlDataGridView = DataGridView
 
         ctl.CustomFormat = FORMAT_STRING
         ' An empty cell opens the picker at 1 Jan 2000.
