@@ -73,12 +73,11 @@ Public Class ArrayGridTests
         Try
             ClickNode(frm, "Sources")
             Dim grid As DataGridView = VisibleGrid(frm)
-            ' A value pasted into one cell renames that entry.
-            Clipboard.SetText("Stack B")
-            grid.ClearSelection()
+            grid.CurrentCell = grid.Rows(1).Cells(0)
             grid.CurrentCell = grid.Rows(0).Cells(0)
-            grid.Rows(0).Cells(0).Selected = True
-            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = "Stack B"
+            grid.EndEdit()
             Dim lines As String() = SavedLines(frm)
             Assert.Equal("Stack B", lines(Array.IndexOf(lines, "CHOICES") + 2))
 

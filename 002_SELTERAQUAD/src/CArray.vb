@@ -2170,4 +2170,10 @@ Public Class CArray
     RaiseEvent EntryRenamed(e.ColumnIndex, msPreviousValue, newValue)
   End Sub
 
+  Private Sub mDataGridView_CellEndEdit(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles mDataGridView.CellEndEdit
+    ' Under Mono no CellValidated follows an edit, so a rename is also looked for here; a repeat
+    ' finds the options already renamed.
+    mDataGridView_CellValidated(sender, e)
+  End Sub
+
 End Class
