@@ -64,6 +64,8 @@ Public Class StartTests
             TextBoxWith(frm, "Example site").Text = "Edited site"
             ClickMenu(frm, "Save")
             Assert.Contains("Edited site", File.ReadAllLines(sFile))
+            ' The grid is written in CSV mode, one line a row.
+            Assert.Contains("Y,-5.000000000000000E+002,1.500000000000000E+003", File.ReadAllLines(sFile))
 
             Dim sAs As String = ExamplePath("saved-as.dat")
             WithDialogs(Sub() ClickMenu(frm, "Save As..."), "file:" & sAs)
