@@ -77,6 +77,8 @@ Public Class MenuTests
             SetPreferences(frm, "rbnViewPreferenceOther", CopyingViewer(), "")
             ClickMenu(frm, "View data file")
             Assert.True(WaitForFile(sFile & ".viewed"))
+            ClickMenu(frm, "View settings")
+            Assert.True(WaitForFile(ExamplePath("example.ini.viewed")))
 
             SetPreferences(frm, "rbnViewPreferenceExcel", "", "")
             ClickMenu(frm, "View data file")
@@ -104,6 +106,13 @@ Public Class MenuTests
             Threading.Thread.Sleep(200)
             Assert.Contains("Backed up", File.ReadAllLines(sFile & ".bak"))
             Assert.True(ToolsItem(frm, "Copy strings beside data").Enabled)
+            ClickMenu(frm, "Copy strings beside data")
+            Assert.True(WaitForFile(sFile & ".bak.txt"))
+            ' The action button's command line gets the field's file.
+            File.Delete(ExamplePath("weather.met.bak"))
+            ClickNode(frm, "Files")
+            FindControls(Of Button)(frm).Single(Function(b) CStr(b.Tag) = "Back up the weather file").PerformClick()
+            Assert.True(WaitForFile(ExamplePath("weather.met.bak")))
             ' The Surfer stand-in answers, so the item that requires it stays enabled.
             Assert.True(ToolsItem(frm, "Contour in Surfer").Enabled)
             Assert.True(GetBooleanFromINI(ExamplePath("example.ini"), "Surfer", "Installed"))
