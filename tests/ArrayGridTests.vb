@@ -9,10 +9,6 @@ Public Class ArrayGridTests
         Return FindControls(Of DataGridView)(frm).First(Function(g) g.Visible)
     End Function
 
-    Private Shared Function VisibleButton(ByVal frm As Form, ByVal sTag As String) As Button
-        Return FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso CStr(b.Tag) = sTag)
-    End Function
-
     Private Shared Function SavedLines(ByVal frm As frmMain) As String()
         Assert.Empty(WithDialogs(Sub() ClickMenu(frm, "Save")))
         Return File.ReadAllLines(SELTERA.QUAD.Globals.gsCurrentFilePath)

@@ -35,6 +35,10 @@ Friend Module Gui
         Return sFile
     End Function
 
+    Friend Function VisibleButton(ByVal frm As Form, ByVal sTag As String) As Button
+        Return FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso CStr(b.Tag) = sTag)
+    End Function
+
     Friend Function TextBoxWith(ByVal frm As Form, ByVal sText As String) As TextBox
         Return FindControls(Of TextBox)(frm).FirstOrDefault(Function(t) t.Text = sText)
     End Function

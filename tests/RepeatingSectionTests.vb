@@ -6,10 +6,6 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class RepeatingSectionTests
 
-    Private Shared Function OverviewButton(ByVal frm As Form, ByVal sTag As String) As Button
-        Return FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso CStr(b.Tag) = sTag)
-    End Function
-
     <Fact>
     Public Sub AddRenameDeleteFollowThrough()
         Dim sFile As String = CopyOfExample("receptors.dat")
@@ -18,7 +14,7 @@ Public Class RepeatingSectionTests
             ClickNode(frm, "School")
             FindControls(Of TextBox)(frm).First(Function(t) t.Visible AndAlso t.Text = "School").Text = "College"
             ClickNode(frm, "Receptors")
-            OverviewButton(frm, "Add a row").PerformClick()
+            VisibleButton(frm, "Add a row").PerformClick()
             Dim overview As DataGridView = FindControls(Of DataGridView)(frm).Single(Function(g) g.Visible)
             ' A double-click on the new row opens its section.
             GetType(DataGridView).GetMethod("OnCellMouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(overview,
@@ -29,7 +25,7 @@ Public Class RepeatingSectionTests
             Assert.Contains("Park", AllNodes(FindControls(Of TreeView)(frm).Single().Nodes).Select(Function(n) n.Text))
 
             overview.CurrentCell = overview.Rows(1).Cells(0)
-            Assert.Equal("Delete the selected entry?", Assert.Single(WithDialogs(Sub() OverviewButton(frm, "Delete the selected rows").PerformClick(), "OK")))
+            Assert.Equal("Delete the selected entry?", Assert.Single(WithDialogs(Sub() VisibleButton(frm, "Delete the selected rows").PerformClick(), "OK")))
             ClickMenu(frm, "Save")
             Dim lines As String() = File.ReadAllLines(sFile)
             ' The option that names a receptor follows its rename.
@@ -51,10 +47,10 @@ Public Class RepeatingSectionTests
         Try
             ClickNode(frm, "Receptors")
             For i As Integer = 1 To 3
-                OverviewButton(frm, "Add a row").PerformClick()
+                VisibleButton(frm, "Add a row").PerformClick()
                 ClickNode(frm, "Receptors")
             Next
-            Dim texts As List(Of String) = WithDialogs(Sub() OverviewButton(frm, "Add a row").PerformClick(), "OK")
+            Dim texts As List(Of String) = WithDialogs(Sub() VisibleButton(frm, "Add a row").PerformClick(), "OK")
             Assert.Equal("No more than 5 entries are allowed.", Assert.Single(texts))
 
             texts = WithDialogs(Sub() ClickMenu(frm, "Save"), "OK")
