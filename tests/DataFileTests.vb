@@ -57,6 +57,17 @@ Public Class DataFileTests
     End Sub
 
     <Fact>
+    Public Sub ResetAfterRefusedFileKeepsNoReadValue()
+        Dim objFile As CDataFileContents = CDataFileContents.GetDataFile(DataPath("api.ini"), DataPath("api.dat"))
+        Dim sBad As String = Path.GetTempFileName()
+        File.WriteAllLines(sBad, File.ReadAllLines(DataPath("api.dat")).Take(8).Concat({"UNKNOWN"}))
+        Dim bCancelled As Boolean
+        Assert.ThrowsAny(Of Exception)(Sub() objFile.ReadDataFromFile(sBad, True, bCancelled))
+        objFile.ResetData()
+        Assert.Equal("R", objFile.GetMember("RUN", "Kind").CurrentStringValue)
+    End Sub
+
+    <Fact>
     Public Sub OutOfRangeValueIsInvalid()
         Dim objFile As CDataFileContents = CDataFileContents.GetDataFile(DataPath("api.ini"), DataPath("api.dat"))
         objFile.GetMember("RUN", "Count").CurrentIntegerValue = 9

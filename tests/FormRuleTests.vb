@@ -48,6 +48,21 @@ Public Class FormRuleTests
     End Sub
 
     <Fact>
+    Public Sub FreeTextWithEmptyLineIsSavedReadably()
+        Dim sFile As String = CopyOfExample("gap.dat")
+        Dim frm As frmMain = StartProgram(sFile)
+        Try
+            ClickNode(frm, "Notes")
+            TextBoxWith(frm, "Built for the example.").Text = "First line" & vbCrLf & vbCrLf & "After a gap" & vbLf
+            ClickMenu(frm, "Save")
+            Dim lines As String() = File.ReadAllLines(sFile)
+            Assert.Equal(New String() {"Y", "First line", "After a gap", ""}, lines.Skip(Array.IndexOf(lines, "NOTES") + 1).Take(4).ToArray())
+        Finally
+            CloseProgram(frm)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FirstVersionFileIsUpgradedOnOpening()
         Dim sOld As String = ExamplePath("old.dat")
         File.Copy(ExamplePath("example_v1.dat"), sOld, True)

@@ -90,4 +90,20 @@ Public Class StartTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CaptionWithoutMainCaptionNamesTheFileOnce()
+        Dim sINI As String = ExamplePath("example.ini")
+        Dim sINIText As String = File.ReadAllText(sINI)
+        File.WriteAllLines(sINI, File.ReadAllLines(sINI).Where(Function(l) Not l.StartsWith("MainCaption")))
+        Dim sFile As String = CopyOfExample("caption.dat")
+        Dim frm As frmMain = StartProgram(sFile)
+        Try
+            ClickMenu(frm, "Save")
+            Assert.Equal(New String() {"Form1", Path.GetFileName(sFile)}, frm.Text.Split(New String() {" - "}, StringSplitOptions.None).Select(Function(s) Path.GetFileName(s)).ToArray())
+        Finally
+            CloseProgram(frm)
+            File.WriteAllText(sINI, sINIText)
+        End Try
+    End Sub
+
 End Class

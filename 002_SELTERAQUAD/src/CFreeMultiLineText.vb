@@ -103,10 +103,12 @@ Public Class CFreeMultiLineText
         Dim sLines() As String
         Dim sLine As String
 
-        sLines = Split(CurrentValue, vbCrLf)
+        sLines = Split(CurrentValue, vbLf)
 
+        ' A blank line would close the block early on reading, so the text's empty lines are left out.
         For Each sLine In sLines
-            file.AddLine(sLine)
+            sLine = sLine.TrimEnd(CChar(vbCr))
+            If Trim(sLine) <> "" Then file.AddLine(sLine)
         Next
         ' The blank line closes the block, so reading it back stops here.
         file.AddLine("")

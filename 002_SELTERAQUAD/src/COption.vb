@@ -119,6 +119,8 @@ Public Class COption
   End Sub
 
   Public Overrides Sub ResetData()
+    ' A refused file leaves its read unfinished: the on-screen selection counts again.
+    mbReadingDataFile = False
     ' Keeps refreshes triggered during the reset from prompting the user.
     mbSuppressGetOptionsFromValuesSource = True
 

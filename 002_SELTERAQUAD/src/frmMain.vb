@@ -23,6 +23,7 @@ Public Class frmMain
     ''' </summary>
     Private mRepeatingSectionManagerTreeNodes As New List(Of RepeatingSectionManagerTreeNode)
     Private mTooltipControl As ToolTip
+    Private msDefaultCaption As String 'The form's own caption, before SetCaption first adds the file to it
 #End Region 'Private properties
 #Region "Public properties"
 
@@ -251,7 +252,8 @@ L0:
         Trace.WriteLine("<<frmMain.OpenFileUsingObject(" & objFile.Path & ")")
     End Sub
     Private Sub SetCaption()
-        Dim sCaption As String = GetStringFromINI(AppINIFile(), "Appearance", "MainCaption", Me.Text)
+        If msDefaultCaption Is Nothing Then msDefaultCaption = Me.Text
+        Dim sCaption As String = GetStringFromINI(AppINIFile(), "Appearance", "MainCaption", msDefaultCaption)
         If gnQuadMode = QuadModeEnum.gnDLLSUBSCREEN_MODE Then
             Me.Text = sCaption & " - " & Me.DataTitleBarCaption
         ElseIf gsCurrentFilePath = "" Then
@@ -733,7 +735,7 @@ L0:
         Dim appName As String = sAppExeName(False)
 
         PutStringToINI(sGISINI, "DDE", "ApplicationExeName", appName)
-        Dim sCaption As String = GetStringFromINI(AppINIFile(), "Appearance", "MainCaption", Me.Text)
+        Dim sCaption As String = GetStringFromINI(AppINIFile(), "Appearance", "MainCaption", msDefaultCaption)
         PutStringToINI(sGISINI, "Display", "ModelDisplayName", sCaption)
     End Sub
 
