@@ -103,6 +103,7 @@ Public Class ArrayGridTests
                         FindControl(Of Button)(dlg, "cmdNew").PerformClick()
                         FindControl(Of Button)(dlg, "cmdOK").PerformClick()
                     End Sub), "OK")
+            Assert.True(frm.Enabled)
             Dim grid As DataGridView = VisibleGrid(frm)
             Assert.Equal(New String() {"Pollutant", "Y2019", "Year"}, grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.HeaderText).ToArray())
             Dim lines As String() = SavedLines(frm)

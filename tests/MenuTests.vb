@@ -18,6 +18,9 @@ Public Class MenuTests
                 FindControl(Of TextBox)(dlg, "txtTemplateFile").Text = sTemplate
                 FindControl(Of Button)(dlg, "cmdOK").PerformClick()
             End Sub)
+        ' OK ends the dialog: the main window takes input again.
+        Assert.True(frm.Enabled)
+        Assert.False(Application.OpenForms.Cast(Of Form).Any(Function(f) f.Modal AndAlso f.Visible))
     End Sub
 
     ''' <summary>

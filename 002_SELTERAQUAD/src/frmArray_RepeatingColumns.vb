@@ -47,7 +47,7 @@ ErrorHandler:
     End Sub
 
     ''' <summary>
-    ''' Fills the grid and shows the form modally, so this returns only after OK or Cancel hides it.
+    ''' Fills the grid and shows the form modally, so this returns only after OK or Cancel ends it.
     ''' parentArray.mRepeatingColumnDefinition must be set, because it is dereferenced straight
     ''' away.
     ''' </summary>
@@ -147,6 +147,7 @@ ErrorHandler:
                 Exit Sub
             End If
         End If
+        MyBase.DialogResult = DialogResult.Cancel
         MyBase.Hide()
     End Sub
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
@@ -250,6 +251,7 @@ ErrorHandler:
             columnInstanceIndex += 1
         Next
 
+        MyBase.DialogResult = DialogResult.OK
         MyBase.Hide()
     End Sub
 

@@ -66,7 +66,9 @@ err_Renamed:
         End If
 
         ' Hiding keeps the instance and its controls. Load runs only on the first show, so
-        ' reopening does not reread the stored settings.
+        ' reopening does not reread the stored settings. The result ends the modal loop, which
+        ' hiding alone does not do under Mono.
+        Me.DialogResult = DialogResult.OK
         Me.Hide()
     End Sub
 
