@@ -144,6 +144,9 @@ Public Class ArrayGridTests
             ClickNode(frm, "Sources")
             Dim grid As DataGridView = VisibleGrid(frm)
             Dim popout As Control = FindControls(Of PopoutButtonControl)(frm).First(Function(p) p.Visible)
+            ' The table is never shrunk to nothing on its way back (under Mono its window then stays hidden).
+            Dim nLeastHeight As Integer = grid.Height
+            AddHandler grid.SizeChanged, Sub() nLeastHeight = Math.Min(nLeastHeight, grid.Height)
             Dim texts As List(Of String) = WithDialogs(Sub() ClickControl(popout),
                 New Action(Of Form)(
                     Sub(dlg As Form)
@@ -152,6 +155,7 @@ Public Class ArrayGridTests
                     End Sub))
             Assert.Equal("Full screen", Assert.Single(texts))
             Assert.Same(frm, grid.FindForm())
+            Assert.True(nLeastHeight > 0)
         Finally
             CloseProgram(frm)
         End Try
@@ -175,6 +179,28 @@ Public Class ArrayGridTests
             keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
             Assert.Equal("1.5", CStr(grid.Rows(1).Cells(1).Value))
             Assert.Equal("1.25", CStr(grid.Rows(1).Cells(2).Value))
+
+            ' Right-click Paste on the cell that is being edited: the edit's old text does not win.
+            grid.ClearSelection()
+            grid.CurrentCell = grid.Rows(0).Cells(1)
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = "9"
+            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            grid.EndEdit()
+            Assert.Equal("1.5", CStr(grid.Rows(0).Cells(1).Value))
+
+            ' The grid's right-click Copy table and Paste table, onto a cell being edited.
+            ClickNode(frm, "Domain")
+            Dim table As DataGridView = VisibleGrid(frm)
+            Dim contents As CDataFileContents = CType(GetType(frmMain).GetProperty("mDataFileContents", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), CDataFileContents)
+            Dim extent As CGrid = CType(contents.GetMember("DOMAIN", "Extent"), CGrid)
+            GetType(CGrid).GetMethod("CopyAllCellsToClipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(extent, Nothing)
+            table.CurrentCell = table.Rows(0).Cells(1)
+            table.BeginEdit(True)
+            table.EditingControl.Text = "7"
+            GetType(CGrid).GetMethod("PasteAllCellsFromClipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(extent, Nothing)
+            table.EndEdit()
+            Assert.Equal("0", CStr(table.Rows(0).Cells(1).Value))
         Finally
             CloseProgram(frm)
         End Try

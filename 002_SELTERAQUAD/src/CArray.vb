@@ -1155,6 +1155,9 @@ Public Class CArray
   ''' to MaxEntries, and invalid values become defaults marked as errors.
   ''' </summary>
   Private Sub PasteRowsFromClipboard()
+    ' An open cell edit would write its old text over the pasted value when it ends.
+    mDataGridView.CancelEdit()
+    mDataGridView.EndEdit()
     UpdateEnumColumns()
     ' Only a single-cell anchor is accepted, because the paste shape comes from the clipboard.
     If mDataGridView.GetCellCount(DataGridViewElementStates.Selected) > 1 Then
@@ -1174,7 +1177,8 @@ Public Class CArray
 
     Trace.WriteLine("PasteRowsFromClipboard: about to attempt paste")
     Try
-      sDataLines = Split(Clipboard.GetText, vbNewLine)
+      ' Under Mono the grid's own copy ends its lines with LF alone.
+      sDataLines = Split(Replace(Clipboard.GetText, vbCrLf, vbLf), vbLf)
 
       ' With no rows there is no current cell, so pasting starts at row 0 in the first visible
       ' column.
@@ -1434,7 +1438,7 @@ Public Class CArray
 
   Private Sub mDataGridView_EditingControlShowing(ByVal sender As Object, ByVal e As DataGridViewEditingControlShowingEventArgs) Handles mDataGridView.EditingControlShowing
     ' Copies the column tag onto the editing control so it carries the same tag as the grid.
-    e.Control.Tag = mDataGridView.Tag
+    If e.Control IsNot Nothing Then e.Control.Tag = mDataGridView.Tag
     If TypeOf e.Control Is TextBox Then
       Select Case columnInstances(mDataGridView.CurrentCell.ColumnIndex).Definition.DataType
         Case ArrayColumnDataTypeEnum.FilePathData
@@ -1449,12 +1453,28 @@ Public Class CArray
     End If
   End Sub
 
+  ' The key of the copy or paste that KeyDown has just done.
+  Private mnCopyPasteKey As Keys
+
+  ' Under Mono a letter opens the current cell's editor as it goes down, Ctrl+C and Ctrl+V too, and
+  ' the editor then takes the copy or paste: a key held with Ctrl opens none. The key opens it again
+  ' as it comes up, after Ctrl may have been released: KeyUp closes that one.
+  Private Sub mDataGridView_CellBeginEdit(ByVal sender As Object, ByVal e As DataGridViewCellCancelEventArgs) Handles mDataGridView.CellBeginEdit
+    If (Control.ModifierKeys And Keys.Control) = Keys.Control Then e.Cancel = True
+  End Sub
+
+  Private Sub mDataGridView_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles mDataGridView.KeyUp
+    If (e.KeyCode And Keys.KeyCode) = mnCopyPasteKey Then mDataGridView.CancelEdit()
+  End Sub
+
   Private Sub mDataGridView_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles mDataGridView.KeyDown
+    mnCopyPasteKey = Keys.None
     ' Masking with Keys.KeyCode strips modifier bits before the key is compared.
     If (e.KeyCode And Keys.KeyCode) = Keys.C And e.Control _
        OrElse _
        (e.KeyCode And Keys.KeyCode) = Keys.Insert And e.Control _
       Then 'ctrl-c or ctrl-ins
+      mnCopyPasteKey = e.KeyCode And Keys.KeyCode
       CopySelectedCellsToClipboard()
     End If
 
@@ -1462,6 +1482,7 @@ Public Class CArray
       OrElse _
       (e.KeyCode And Keys.KeyCode) = Keys.Insert And e.Shift _
       Then 'ctrl-v or shift-ins
+      mnCopyPasteKey = e.KeyCode And Keys.KeyCode
       Dim nSelectedCells As Integer = mDataGridView.GetCellCount(DataGridViewElementStates.Selected)
       ' Paste from the keyboard needs an empty grid or a selection to anchor it.
       If mDataGridView.RowCount = 0 Or nSelectedCells > 0 Then
@@ -1725,6 +1746,8 @@ Public Class CArray
     AddHandler frmModalGridEditing.FormClosing, _
     Sub()
       mDataGridView.EndEdit()
+      ' A plain anchor first: with the full-screen anchors the old parent shrinks the grid to nothing.
+      mDataGridView.Anchor = AnchorStyles.Top Or AnchorStyles.Left
       mDataGridView.Parent = groupBorderParent
       mcmdAdd.Parent = groupBorderParent
       mcmdDelete.Parent = groupBorderParent
@@ -2171,8 +2194,8 @@ Public Class CArray
   End Sub
 
   Private Sub mDataGridView_CellEndEdit(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles mDataGridView.CellEndEdit
-    ' Under Mono no CellValidated follows an edit, so a rename is also looked for here; a repeat
-    ' finds the options already renamed.
+    ' Under Mono CellValidated comes before the edited value is stored, so a rename is also looked
+    ' for here; a repeat finds the options already renamed.
     mDataGridView_CellValidated(sender, e)
   End Sub
 

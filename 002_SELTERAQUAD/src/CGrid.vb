@@ -926,6 +926,9 @@ Public Class CGrid
 	''' any cell is written, so a rejected paste leaves the grid unchanged.
 	''' </summary>
 	Private Sub PasteAllCellsFromClipboard()
+		' An open cell edit would write its old text over the pasted value when it ends.
+		mDataGridView.CancelEdit()
+		mDataGridView.EndEdit()
 		Try
 			'load string from clipboard
 			Dim arrRows() As String = Split(Clipboard.GetText, vbCrLf)
