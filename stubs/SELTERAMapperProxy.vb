@@ -1,8 +1,10 @@
 ' Stand-in for the GIS mapper program, which is another program that cannot be had here. Its proxy
-' opens a small window on a thread of its own that lists the application's layers and their items,
-' lists them again when told of a change or when a layer reports changed data (checked each second),
-' marks the selected layer and shows one item's details. It closes once the program it serves has
-' no window open but mappers.
+' opens a small window on the program's own thread that lists the application's layers and their
+' items, lists them again when told of a change or when a layer reports changed data (checked each
+' second), marks the selected layer and shows one item's details. Its command box lets its user
+' edit the layers as the mapper's user does: add, move, del and show. It closes once the program it
+' serves has no window open but mappers.
+Imports System.Globalization
 Imports SELTERAMapper
 
 Namespace SELTERAMapperProxy
@@ -23,8 +25,9 @@ Namespace SELTERAMapperProxy
         Private mForm As Form
         Private mLayers As ListBox
         Private mInfo As Label
+        Private mCommand As TextBox
+        Private mUIThread As Threading.Thread
         Private mnHWnd As Integer
-        Private mnListing As Integer
 
         ' The application handed to Show, and the text the window shows: one line per layer, in the
         ' application's order, then its items.
@@ -40,30 +43,46 @@ Namespace SELTERAMapperProxy
         Public Sub Show(ByVal objApplication As IApplication) Implements Proxy.Show
             mApplication = objApplication
             If mForm Is Nothing Then
-                Dim ready As New Threading.ManualResetEvent(False)
-                Dim t As New Threading.Thread(
+                ' The window is made on the thread of the program's own windows, so that it and its
+                ' calls into the program's layers run there. Under Mono InvokeRequired says False on
+                ' other threads too, so Invoke would run here: BeginInvoke always posts.
+                Dim owner As Form = Windows.Forms.Application.OpenForms.Cast(Of Form).First(Function(f) Not TypeOf f.Tag Is ProxyClass)
+                owner.EndInvoke(owner.BeginInvoke(New Action(
                     Sub()
-                        mForm = New Form With {.Text = "Mapper - " & objApplication.DisplayName(), .Width = 500, .Height = 400, .Tag = Me}
+                        mUIThread = Threading.Thread.CurrentThread
+                        mForm = New Form With {.Text = "Mapper - " & objApplication.DisplayName(), .Width = 500, .Height = 400, .Tag = Me,
+                            .StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(owner.Right, owner.Top)}
                         mInfo = New Label With {.Dock = DockStyle.Bottom, .Height = 60}
                         mLayers = New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
+                        mCommand = New TextBox With {.Dock = DockStyle.Top}
+                        AddHandler mCommand.KeyDown, AddressOf CommandKeyDown
                         mForm.Controls.Add(mLayers)
+                        mForm.Controls.Add(mCommand)
                         mForm.Controls.Add(mInfo)
                         mnHWnd = mForm.Handle.ToInt32()
-                        AddHandler mForm.Shown, Sub() ready.Set()
                         Dim timer As New Timer With {.Interval = 1000}
                         AddHandler timer.Tick, AddressOf Poll
                         timer.Start()
-                        Windows.Forms.Application.Run(mForm)
-                    End Sub)
-                t.SetApartmentState(Threading.ApartmentState.STA)
-                t.IsBackground = True
-                t.Start()
-                ready.WaitOne()
+                        mForm.Show()
+                    End Sub)))
             End If
             OnDataChanged()
         End Sub
 
+        ' Runs the call on the thread of the program's windows.
+        Private Sub OnProgramThread(ByVal action As Action)
+            If Threading.Thread.CurrentThread Is mUIThread Then
+                action()
+            Else
+                mForm.EndInvoke(mForm.BeginInvoke(action))
+            End If
+        End Sub
+
         Public Sub OnDataChanged() Implements Proxy.OnDataChanged
+            OnProgramThread(AddressOf ListLayers)
+        End Sub
+
+        Private Sub ListLayers()
             Dim names As Array = Nothing, types As Array = Nothing
             mApplication.GetLayerNames(names, types)
             Dim newLines As New List(Of String)
@@ -81,11 +100,46 @@ Namespace SELTERAMapperProxy
                 Lines.Clear()
                 Lines.AddRange(newLines)
             End SyncLock
-            mForm.Invoke(Sub()
-                             mLayers.Items.Clear()
-                             mLayers.Items.AddRange(newLines.ToArray())
-                         End Sub)
+            ' The selected line stays selected.
+            Dim nSelected As Integer = mLayers.SelectedIndex
+            mLayers.Items.Clear()
+            mLayers.Items.AddRange(newLines.ToArray())
+            If nSelected < mLayers.Items.Count Then mLayers.SelectedIndex = nSelected
         End Sub
+
+        ' Enter runs the command line: add LAYER X Y [X2 Y2], move LAYER ID X Y [X2 Y2], del LAYER ID or
+        ' show LAYER ID (the rest of the line), LAYER being a layer type. The layer's warning, or OK,
+        ' is shown below the list.
+        Private Sub CommandKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+            If e.KeyCode <> Keys.Enter Then Return
+            e.SuppressKeyPress = True
+            Dim parts() As String = mCommand.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim sWarning As String = ""
+            Try
+                Dim layer As _ILayer = mApplication.GetLayer(Short.Parse(parts(1)))
+                Select Case LCase(parts(0))
+                    Case "add" : layer.Add(Geometry(parts, 2), sWarning)
+                    Case "move" : layer.ModifyGeometry(parts(2), Geometry(parts, 3), sWarning)
+                    Case "del" : layer.Delete(String.Join(" ", parts.Skip(2)), sWarning)
+                    Case "show" : layer.ShowItem(String.Join(" ", parts.Skip(2)), sWarning)
+                    Case Else : sWarning = "Unknown command " & parts(0)
+                End Select
+            Catch ex As Exception
+                sWarning = ex.Message
+            End Try
+            InfoText = If(sWarning <> "", sWarning, "OK: " & mCommand.Text)
+            mInfo.Text = InfoText
+            ListLayers()
+        End Sub
+
+        ' A point from the numbers from parts(n) on, or with a second corner a rectangle.
+        Private Shared Function Geometry(ByVal parts() As String, ByVal n As Integer) As SELTERAGeometry
+            Dim pts As New List(Of SELTERAPoint)
+            For i As Integer = n To parts.Length - 2 Step 2
+                pts.Add(New SELTERAPoint With {.X = Double.Parse(parts(i), CultureInfo.InvariantCulture), .Y = Double.Parse(parts(i + 1), CultureInfo.InvariantCulture)})
+            Next
+            Return New SELTERAGeometry With {.NumPoints = pts.Count, .Points = pts.ToArray()}
+        End Function
 
         Private Sub Poll(ByVal sender As Object, ByVal e As EventArgs)
             If Windows.Forms.Application.OpenForms.Cast(Of Form).All(Function(f) TypeOf f.Tag Is ProxyClass) Then
@@ -97,17 +151,7 @@ Namespace SELTERAMapperProxy
             mApplication.GetLayerNames(names, types)
             For Each nType As Short In types
                 If mApplication.GetLayer(nType).DataChanged() Then
-                    ' Listing waits for the program's own thread, so it runs on another one, one at a time.
-                    If Threading.Interlocked.Exchange(mnListing, 1) = 0 Then
-                        Threading.ThreadPool.QueueUserWorkItem(
-                            Sub()
-                                Try
-                                    OnDataChanged()
-                                Finally
-                                    mnListing = 0
-                                End Try
-                            End Sub)
-                    End If
+                    ListLayers()
                     Return
                 End If
             Next
@@ -129,10 +173,13 @@ Namespace SELTERAMapperProxy
         End Sub
 
         Public Sub GetInfo(ByVal nLayerType As Short, ByVal sID As String, ByVal bZoomTo As Boolean) Implements Proxy.GetInfo
-            Dim sWarning As String = ""
-            Dim it As SELTERALayerItem = mApplication.GetLayer(nLayerType).Item(sID, sWarning)
-            InfoText = If(sWarning <> "", sWarning, ItemText(it))
-            mForm.Invoke(Sub() mInfo.Text = InfoText)
+            OnProgramThread(
+                Sub()
+                    Dim sWarning As String = ""
+                    Dim it As SELTERALayerItem = mApplication.GetLayer(nLayerType).Item(sID, sWarning)
+                    InfoText = If(sWarning <> "", sWarning, ItemText(it))
+                    mInfo.Text = InfoText
+                End Sub)
         End Sub
 
         Public Function GetFileLayer() As FileLayer Implements Proxy.GetFileLayer

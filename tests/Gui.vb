@@ -64,6 +64,7 @@ Friend Module Gui
         For i As Integer = 1 To 60
             If Not Application.OpenForms.Cast(Of Form).Any(Function(f) TypeOf f.Tag Is SELTERAMapperProxy.ProxyClass) Then Exit For
             Threading.Thread.Sleep(50)
+            Application.DoEvents()
         Next
     End Sub
 

@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports SELTERAMapper
 Imports SELTERAMapperProxy
 
 ''' <summary>
@@ -21,10 +20,6 @@ Public Class MapperTests
             Threading.Thread.Sleep(50)
         Next
         Return Nothing
-    End Function
-
-    Private Shared Function Point(ByVal x As Double, ByVal y As Double) As SELTERAGeometry
-        Return New SELTERAGeometry With {.NumPoints = 1, .Points = New SELTERAPoint() {New SELTERAPoint With {.X = x, .Y = y}}}
     End Function
 
     <Fact>
@@ -68,30 +63,35 @@ Public Class MapperTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Types a line into the mapper window's command box, as its user does, and returns what the
+    ''' window then shows.
+    ''' </summary>
+    Private Shared Function MapperCommand(ByVal proxy As ProxyClass, ByVal sLine As String) As String
+        Dim box As TextBox = FindControls(Of TextBox)(Application.OpenForms.Cast(Of Form).Single(Function(f) f.Tag Is proxy)).Single()
+        box.Text = sLine
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, New Object() {New KeyEventArgs(Keys.Enter)})
+        Return proxy.InfoText
+    End Function
+
     <Fact>
-    Public Sub MapperEditsChangeArrayRows()
+    Public Sub MapperCommandsEditTheLayers()
         Dim frm As frmMain = StartProgram(ExamplePath("example.dat"))
         Try
             ClickMenu(frm, "Map")
             ' The mapper works on the data only while the data window has a focused field.
             ClickNode(frm, "Sources")
-            FindControls(Of DataGridView)(frm).First(Function(g) g.Visible).Select()
-            Dim layer As _ILayer = WaitForMapper(Function(p) p.Lines.Count > 0).Application.GetLayer(1)
-            Dim sWarning As String = Nothing
+            Dim grid As DataGridView = FindControls(Of DataGridView)(frm).First(Function(g) g.Visible)
+            grid.Select()
+            Dim proxy As ProxyClass = WaitForMapper(Function(p) p.Lines.Count > 0)
 
-            layer.Add(Point(500, 600), sWarning)
-            layer.ModifyGeometry("0", Point(110.123, 210), sWarning)
-            Assert.True(layer.Delete("1", sWarning), sWarning)
-            Dim items As Array = Nothing
-            Assert.Equal(2, layer.GetItems(items, sWarning))
-            Dim points = items.Cast(Of SELTERALayerItem).Select(Function(it) CType(it.Geometry.Points, SELTERAPoint())(0)).ToArray()
-            Assert.Equal(110.12, points(0).X)
-            Assert.Equal(500.0, points(1).X)
-            Assert.True(frm.Text.Length > 0)
+            Assert.StartsWith("OK", MapperCommand(proxy, "add 1 500 600"))
+            Assert.StartsWith("OK", MapperCommand(proxy, "move 1 0 110.123 210"))
+            Assert.StartsWith("OK", MapperCommand(proxy, "del 1 1"))
+            Assert.Equal(New String() {"110.12", "500"}, grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(1).Value)).ToArray())
 
             ' A grid's rectangle cannot be deleted; the layer says why.
-            Assert.False(WaitForMapper(Function(p) True).Application.GetLayer(2).Delete("regular cartesian", sWarning))
-            Assert.Equal("Mapper layer does not allow objects to be deleted.", sWarning)
+            Assert.Equal("Mapper layer does not allow objects to be deleted.", MapperCommand(proxy, "del 2 regular cartesian"))
         Finally
             CloseProgram(frm)
         End Try
