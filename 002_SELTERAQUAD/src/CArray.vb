@@ -1458,13 +1458,17 @@ Public Class CArray
 
   ' Under Mono a letter opens the current cell's editor as it goes down, Ctrl+C and Ctrl+V too, and
   ' the editor then takes the copy or paste: a key held with Ctrl opens none. The key opens it again
-  ' as it comes up, after Ctrl may have been released: KeyUp closes that one.
+  ' as it comes up, after Ctrl may have been released: KeyUp closes that one and takes the focus
+  ' back from it.
   Private Sub mDataGridView_CellBeginEdit(ByVal sender As Object, ByVal e As DataGridViewCellCancelEventArgs) Handles mDataGridView.CellBeginEdit
     If (Control.ModifierKeys And Keys.Control) = Keys.Control Then e.Cancel = True
   End Sub
 
   Private Sub mDataGridView_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles mDataGridView.KeyUp
-    If (e.KeyCode And Keys.KeyCode) = mnCopyPasteKey Then mDataGridView.CancelEdit()
+    If (e.KeyCode And Keys.KeyCode) = mnCopyPasteKey Then
+      mDataGridView.CancelEdit()
+      mDataGridView.Focus()
+    End If
   End Sub
 
   Private Sub mDataGridView_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles mDataGridView.KeyDown
