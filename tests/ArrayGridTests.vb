@@ -167,16 +167,15 @@ Public Class ArrayGridTests
         Try
             ClickNode(frm, "Emissions")
             Dim grid As DataGridView = VisibleGrid(frm)
-            Dim keyDown = GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             grid.ClearSelection()
             grid.Rows(0).Cells(1).Selected = True
             grid.Rows(0).Cells(2).Selected = True
-            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.C Or Keys.Control)})
+            PressKey(grid, Keys.C Or Keys.Control)
             Assert.Equal("1.5" & vbTab & "1.25", Clipboard.GetText().TrimEnd())
             grid.ClearSelection()
             grid.CurrentCell = grid.Rows(1).Cells(1)
             grid.Rows(1).Cells(1).Selected = True
-            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            PressKey(grid, Keys.V Or Keys.Control)
             Assert.Equal("1.5", CStr(grid.Rows(1).Cells(1).Value))
             Assert.Equal("1.25", CStr(grid.Rows(1).Cells(2).Value))
 
@@ -185,7 +184,7 @@ Public Class ArrayGridTests
             grid.CurrentCell = grid.Rows(0).Cells(1)
             grid.BeginEdit(True)
             grid.EditingControl.Text = "9"
-            keyDown.Invoke(grid, New Object() {New KeyEventArgs(Keys.V Or Keys.Control)})
+            PressKey(grid, Keys.V Or Keys.Control)
             grid.EndEdit()
             Assert.Equal("1.5", CStr(grid.Rows(0).Cells(1).Value))
 

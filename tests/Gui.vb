@@ -87,6 +87,13 @@ Friend Module Gui
         Application.DoEvents()
     End Sub
 
+    ''' <summary>
+    ''' Presses a key on a control as the keyboard does, up to its KeyDown.
+    ''' </summary>
+    Friend Sub PressKey(ByVal ctl As Control, ByVal keyData As Keys)
+        GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, New Object() {New KeyEventArgs(keyData)})
+    End Sub
+
     Friend Function AllNodes(ByVal nodes As TreeNodeCollection) As List(Of TreeNode)
         Dim lst As New List(Of TreeNode)
         For Each node As TreeNode In nodes

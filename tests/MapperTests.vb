@@ -70,7 +70,7 @@ Public Class MapperTests
     Private Shared Function MapperCommand(ByVal proxy As ProxyClass, ByVal sLine As String) As String
         Dim box As TextBox = FindControls(Of TextBox)(Application.OpenForms.Cast(Of Form).Single(Function(f) f.Tag Is proxy)).Single()
         box.Text = sLine
-        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, New Object() {New KeyEventArgs(Keys.Enter)})
+        PressKey(box, Keys.Enter)
         Return proxy.InfoText
     End Function
 
