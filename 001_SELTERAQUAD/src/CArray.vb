@@ -126,7 +126,7 @@ Public Class CArray
         Dim nTagCount As Integer
 
         ColumnValuesFromColumnNumber = New List(Of String)
-        If mDataGridView.ColumnCount < iColumnNumber Then
+        If mDataGridView.ColumnCount <= iColumnNumber Then
             Throw New Exception("The column number " & iColumnNumber & " does not exist.")
         End If
 
@@ -1356,6 +1356,8 @@ Public Class CArray
         ' This is modal: the call returns only after the form is closed and the controls are back
         ' in place.
         frm.ShowDialog(gMainForm)
+        cFirstBackground.Dispose()
+        frm.Dispose()
     End Sub
     Friend Function FullScreenWindowHandle() As IntPtr
         If IsFullScreen _
