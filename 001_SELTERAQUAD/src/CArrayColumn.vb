@@ -283,7 +283,7 @@ Public Class CArrayColumn
             End If
 
 
-            Dim bIsValueValid As Boolean = False
+            Dim bIsValueValid As Boolean = (value = "")
             For Each choice In results
                 If choice = value Then
                     bIsValueValid = True
