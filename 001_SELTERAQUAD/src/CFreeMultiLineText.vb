@@ -94,11 +94,11 @@ Public Class CFreeMultiLineText
         If Len(sLine) = 0 Then
             Return True
         Else
-            ' Terminators is searched case-insensitively for the line followed by "|", so
-            ' "END" matches in "end|stop|". When Terminators is empty, only blank lines
-            ' terminate.
-            sLine = LCase(sLine) & "|"
-            If InStr(1, Me.Terminators, sLine, vbTextCompare) > 0 Then
+            ' Terminators is searched case-insensitively for the line between "|"s, so
+            ' "END" matches in "end|stop|" and "top" does not. When Terminators is empty, only
+            ' blank lines terminate.
+            sLine = "|" & LCase(sLine) & "|"
+            If InStr(1, "|" & Me.Terminators, sLine, vbTextCompare) > 0 Then
                 Return True
             Else
                 Return False
