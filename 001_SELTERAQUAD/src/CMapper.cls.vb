@@ -16,6 +16,7 @@ Public Class CMapper : Implements IDisposable
     Private mhWndMainForm As Integer
     Private mnLayerTypeToSelect As Short
     Private msMapperItemIDToGetInfo As String
+    Private ReadOnly mRunMapperLock As New Object
 
     Public Function GetFileLayer() As FileLayer
         Return mMapperProxy.GetFileLayer
@@ -27,17 +28,22 @@ Public Class CMapper : Implements IDisposable
             Trace.WriteLine("CMapper.Show: creating mMapperProxy")
             mMapperProxy = New SELTERAMapperProxy.ProxyClass
         End If
-        ' RunMapper_Task reads these fields, because a thread start passes no arguments.
-        mbBringMapperToFront = BringMapperToFront
         ' Read the handle here on the UI thread, because reading Control.Handle from the worker
         ' would be a cross-thread call.
-        mhWndMainForm = gMainForm.Handle.ToInt32
-        mnLayerTypeToSelect = layerTypeToSelect
-        msMapperItemIDToGetInfo = mapperItemIDToGetInfo
+        Dim hWndMainForm As Integer = gMainForm.Handle.ToInt32
         Trace.WriteLine("CMapper.Show: starting worker thread for RunMapper_Task")
         ' The viewer runs on its own STA thread so the main form stays responsive. Layer callbacks
         ' come back through gMainForm.Invoke.
-        Dim myThread As New Thread(AddressOf RunMapper_Task)
+        Dim myThread As New Thread(Sub()
+                                       SyncLock mRunMapperLock
+                                           ' RunMapper_Task reads these fields, because a thread start passes no arguments.
+                                           mbBringMapperToFront = BringMapperToFront
+                                           mhWndMainForm = hWndMainForm
+                                           mnLayerTypeToSelect = layerTypeToSelect
+                                           msMapperItemIDToGetInfo = mapperItemIDToGetInfo
+                                           RunMapper_Task()
+                                       End SyncLock
+                                   End Sub)
         myThread.SetApartmentState(ApartmentState.STA)
         myThread.Start()
     End Sub
@@ -50,7 +56,11 @@ Public Class CMapper : Implements IDisposable
         Trace.WriteLine("CMapper.OnDataChanged: starting worker thread for OnDataChanged")
         Dim myThread As New Thread(Sub()
                                        Trace.WriteLine("CMapper.OnDataChanged: about to call mMapperProxy.OnDataChanged")
-                                       mMapperProxy.OnDataChanged()
+                                       Try
+                                           mMapperProxy.OnDataChanged()
+                                       Catch ex As Exception
+                                           Trace.WriteLine("EXCEPTION when trying to OnDataChanged from CMapper.OnDataChanged." & vbNewLine & ex.ToString)
+                                       End Try
                                    End Sub)
         myThread.SetApartmentState(ApartmentState.STA)
         myThread.Start()
@@ -65,7 +75,12 @@ Public Class CMapper : Implements IDisposable
         ' Set before Show so that Dispose still shuts the viewer down if Show fails or never
         ' returns.
         mbMapperWasShown = True
-        mMapperProxy.Show(mobjApplication)
+        Try
+            mMapperProxy.Show(mobjApplication)
+        Catch ex As Exception
+            Trace.WriteLine("EXCEPTION when trying to Show from CMapper.RunMapper_Task." & vbNewLine & ex.ToString)
+            Return
+        End Try
         If mnLayerTypeToSelect <> NO_LAYER Then
             Try
                 Trace.WriteLine("CMapper.RunMapper_Task: about to SelectLayer(" & TrimStr(mnLayerTypeToSelect) & ")")
@@ -84,7 +99,12 @@ Public Class CMapper : Implements IDisposable
         ' Either bring the viewer forward or hand the foreground back to the main form.
         If mbBringMapperToFront Then
             Trace.WriteLine("CMapper.RunMapper_Task: about to WindowActivateAndRestore(mMapperProxy.hWnd)")
-            hWnd = mMapperProxy.hWnd
+            Try
+                hWnd = mMapperProxy.hWnd
+            Catch ex As Exception
+                Trace.WriteLine("EXCEPTION when trying to get mMapperProxy.hWnd from CMapper.RunMapper_Task." & vbNewLine & ex.ToString)
+                Return
+            End Try
         Else
             Trace.WriteLine("CMapper.RunMapper_Task: about to WindowActivateAndRestore(gMainForm.Handle.ToInt32)")
             hWnd = mhWndMainForm
@@ -187,18 +207,19 @@ Public Class CMapper : Implements IDisposable
                 Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: About to try to get myProcess from iProcessID " & Str(dwProcessId))
                 ' GetProcessById throws if the process has already exited, and the Catch below
                 ' absorbs it.
-                Dim myProcess As Process = Process.GetProcessById(dwProcessId)
-                If myProcess IsNot Nothing Then
-                    Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: myProcess.ProcessName is " & myProcess.ProcessName)
-                    ' Kill only when the window's process has the configured name, so a handle now
-                    ' owned by another process is left alone.
-                    If myProcess.ProcessName.Equals(sSELTERAMapperProxyExeName, StringComparison.OrdinalIgnoreCase) Then
-                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: about to myProcess.Kill the SELTERAMapperProxy")
-                        myProcess.Kill()
-                        bKilled = True
-                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: after myProcess.Kill. bKilled=True")
+                Using myProcess As Process = Process.GetProcessById(dwProcessId)
+                    If myProcess IsNot Nothing Then
+                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: myProcess.ProcessName is " & myProcess.ProcessName)
+                        ' Kill only when the window's process has the configured name, so a handle now
+                        ' owned by another process is left alone.
+                        If myProcess.ProcessName.Equals(sSELTERAMapperProxyExeName, StringComparison.OrdinalIgnoreCase) Then
+                            Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: about to myProcess.Kill the SELTERAMapperProxy")
+                            myProcess.Kill()
+                            bKilled = True
+                            Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: after myProcess.Kill. bKilled=True")
+                        End If
                     End If
-                End If
+                End Using
             Catch ex As Exception
                 ' Can fail because nMapperHWnd is invalid (has been closed), 
                 ' because GetWindowThreadProcessId failed,
