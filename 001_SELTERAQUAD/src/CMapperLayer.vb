@@ -226,6 +226,7 @@ Public MustInherit Class CMapperLayer
                                  Throw
                              End Try
                          End Sub)
+        Geometry = objGeometry
         Warning = sWarning
     End Sub
         
