@@ -68,7 +68,7 @@ Public Class COption
 		End Get
 		Set(value As String)
 			If value = "" Then
-				mcbo.SelectedItem = -1
+				mcbo.SelectedIndex = -1
 				Return
 			End If
 
