@@ -360,6 +360,9 @@ Public Class CSubSection
         Dim nAbsoluteRight As Integer
         nAbsoluteRight = nRight
         nAbsoluteRight = nAbsoluteRight + AbsoluteLeft
+        If Not (ParentSubSection Is Nothing) Then
+            nAbsoluteRight = nAbsoluteRight - ParentSubSection.AbsoluteLeft
+        End If
         If Borders Then
             nAbsoluteRight = nAbsoluteRight + BORDER_INDENT
         End If
