@@ -184,7 +184,7 @@ Public Class CUpgrader
         Dim filOld As New CTextFile
         filOld.Path = sOldDataFilePath
         ' The new file is deleted first because CTextFile.AddLine appends.
-        Kill(sNewDataFilePath)
+        If IO.File.Exists(sNewDataFilePath) Then Kill(sNewDataFilePath)
         Dim filNew As New CTextFile
         filNew.Path = sNewDataFilePath
 
