@@ -297,7 +297,7 @@ ManualRangeCheckHandler:
     Dim sEnd As String = Trim(sInput)
 
     ' Only a matching pair at both ends is removed, and the text inside is trimmed again.
-    If Left(sEnd, 1) = sQuote And Right(sEnd, 1) = sQuote Then
+    If Len(sEnd) > 1 And Left(sEnd, 1) = sQuote And Right(sEnd, 1) = sQuote Then
       sEnd = Mid(sEnd, 2, Len(sEnd) - 2)
       RemoveQuotesFromPath = Trim(sEnd)
     Else
