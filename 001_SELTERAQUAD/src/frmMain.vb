@@ -232,7 +232,9 @@ ERROR_HANDLER:
         WindowActivateAndRestore(Me.Handle)
 
         If sPath <> "" AndAlso UCase(sPath) <> UCase(gsCurrentFilePath) Then
-            gRM.LoadResString(10008)
+            If MsgBox(gRM.LoadResString(10008) & vbCrLf & sPath, MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.Yes Then
+                FileOpen_Click(sPath)
+            End If
         End If
     End Sub
 
