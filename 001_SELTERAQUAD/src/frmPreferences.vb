@@ -64,7 +64,7 @@ E:
         ElseIf rbnUseTemplateFile.Checked Then
             sTemplateFile = txtTemplateFile.Text
             If bTemplateFileIsValid() = False Then
-                tabTemplate.Select()
+                tabMain.SelectedTab = tabTemplate
                 Exit Sub
             End If
             SetTemplateFile(sTemplateFile)
