@@ -259,7 +259,7 @@ Public Class CArrayColumnDefinition
         iNewSourceColDefn = valuesSourceArray.GetColumnDefinitionNumber_1based() - 1
         ' The 1-based definition number becomes 0-based, then maps to an instance index because
         ' grid columns follow instances, not definitions.
-        iNewSourceColDefn = ParentArray.columnDefinitions(iNewSourceColDefn).InstanceIndex()
+        iNewSourceColDefn = sourceArray.columnDefinitions(iNewSourceColDefn).InstanceIndex()
         ' If the section is found then find the array (and the array column)
         ' from which the values will come
         ' Loop thorough the array to find he row that matches
@@ -352,7 +352,7 @@ Public Class CArrayColumnDefinition
                 ParentArray.mDataGridView(mOptionCol.Index, row.Index).Value = sUpdatedValuesSource
             End If
             ' Compare value with all possible values. Blank out if no match
-            Dim bFound As Boolean = False
+            Dim bFound As Boolean = (existingValue = "")
             For Each result In results
                 If result = existingValue Then
                     bFound = True
@@ -360,7 +360,7 @@ Public Class CArrayColumnDefinition
                 End If
             Next
             ' Any cell not in the results is blanked and marks the array dirty. A blank or Nothing
-            ' cell counts as unmatched too unless the results contain an empty entry.
+            ' cell is left as it is.
             If Not bFound Then
                 ParentArray.mDataGridView(mOptionCol.Index, row.Index).Value = ""
                 ParentArray.IsDirty = True
