@@ -42,6 +42,8 @@ Public Class CArray
   Private WithEvents mcmdAdd As New Button_RequireAltForMnemonic
   Friend WithEvents mcmdDelete As New Button_RequireAltForMnemonic
   Private WithEvents mcmdMapperButton As Button = Nothing
+  ' The most recently shown right-click menu. It is released when the next one is created.
+  Private mobjContextMenu As ContextMenu = Nothing
 
   Friend IsFullScreen As Boolean = False
 #End Region
@@ -142,7 +144,7 @@ Public Class CArray
     Dim iColumnInstanceIndex As Integer = columnDefinitions(iColumnDefinitionNumber).InstanceIndex()
 
     ' The check compares against the instance index of the given definition.
-    If mDataGridView.ColumnCount < iColumnInstanceIndex Then Throw New Exception("The column number " & iColumnInstanceIndex & " does not exist.")
+    If mDataGridView.ColumnCount <= iColumnInstanceIndex Then Throw New Exception("The column number " & iColumnInstanceIndex & " does not exist.")
     Dim nRowCount As Integer
     ' While a file is being read, rows exist only in mLinesFromDataFile, and the grid is not
     ' filled until OnReadDataFromFileComplete. Values there are still in data-file form, so each
@@ -1520,7 +1522,11 @@ Public Class CArray
       ' is empty.
       Dim nRowIndexWherePopupOpened As Integer = mDataGridView.HitTest(e.X, e.Y).RowIndex
 
+      If mobjContextMenu IsNot Nothing Then
+        mobjContextMenu.Dispose()
+      End If
       Dim rcm As New ContextMenu
+      mobjContextMenu = rcm
 
       'Copy mnu
       Dim mnu As New Windows.Forms.MenuItem(Translations.gRM().LoadResString(10603))
@@ -1739,6 +1745,7 @@ Public Class CArray
         Sub()
           Trace.WriteLine("Wait for reparenting to complete, before setting focus to the Array")
           mDataGridView.Focus()
+          tmrFocus.Dispose()
         End Sub
         ' One shot only.
         tmrFocus.AutoReset = False
@@ -1791,6 +1798,8 @@ Public Class CArray
     mfrmModalGridEditing = frmModalGridEditing
     ' Blocks until the form closes.
     frmModalGridEditing.ShowDialog(gMainForm)
+    frmModalGridEditing.Dispose()
+    picShadowGrid.Dispose()
     'Tidying is carried out in the FormClosing handler.
   End Sub
 
@@ -2167,11 +2176,12 @@ Public Class CArray
         ' The default button is painted first and the icon drawn over it, 4 pixels from the left
         ' and 2 from the top. Handled stops the grid painting the cell again.
         e.Paint(e.CellBounds, DataGridViewPaintParts.All)
-        Dim bm As Bitmap = My.Resources.OpenIcon
-        e.Graphics.DrawImage( _
-             bm, _
-           e.CellBounds.Left + 4, _
-          e.CellBounds.Top + 2, bm.Width, bm.Height)
+        Using bm As Bitmap = My.Resources.OpenIcon
+          e.Graphics.DrawImage( _
+               bm, _
+             e.CellBounds.Left + 4, _
+            e.CellBounds.Top + 2, bm.Width, bm.Height)
+        End Using
         e.Handled = True
     End Select
   End Sub
