@@ -137,11 +137,11 @@ Public Class CFreeMultiLineText
         If nLen = 0 Then
             bTerminatorLine = True
         Else
-            ' A line is a terminator if "line|" occurs in Terminators, so each entry there needs a
-            ' trailing "|". Example: with Terminators "end|stop|", the line " Stop " becomes
-            ' "stop|" and matches.
-            sLine = LCase(sLine) + "|"
-            If InStr(1, Terminators, sLine, CompareMethod.Text) > 0 Then
+            ' A line is a terminator if it is a whole entry of Terminators, so each entry there
+            ' needs a trailing "|". Example: with Terminators "end|stop|", the line " Stop " becomes
+            ' "|stop|" and matches, and "top" does not.
+            sLine = "|" + LCase(sLine) + "|"
+            If InStr(1, "|" + Terminators, sLine, CompareMethod.Text) > 0 Then
                 bTerminatorLine = True
             Else
                 bTerminatorLine = False
