@@ -58,6 +58,9 @@ Public Class CGrid
 
 	Private WithEvents mcmdMapperButton As Button = Nothing
 
+	' The most recently shown right-click menu. It is released when the next one is created.
+	Private mobjContextMenu As ContextMenu = Nothing
+
 	Private mobjGridMapperLayer As CGridMapperLayer = Nothing
 
 	Private mbCreatedColumns As Boolean = False
@@ -1177,7 +1180,11 @@ Public Class CGrid
 	Private Sub mDataGridView_MouseClick(sender As System.Object, e As System.Windows.Forms.MouseEventArgs) Handles mDataGridView.MouseClick
 		If (e.Button = System.Windows.Forms.MouseButtons.Right) Then
 
+			If Not mobjContextMenu Is Nothing Then
+				mobjContextMenu.Dispose()
+			End If
 			Dim objContextMenu As New ContextMenu()
+			mobjContextMenu = objContextMenu
 			Dim miSelectAll As New Windows.Forms.MenuItem(gRM().LoadResString(11300))
 			' Lambdas let these parameterless Subs handle Click. The first
 			' item copies, the second pastes.
