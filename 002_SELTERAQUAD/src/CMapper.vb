@@ -13,6 +13,7 @@ Public Class CMapper : Implements IDisposable
     Private mhWndMainForm As Integer
     Private mnLayerTypeToSelect As Short
     Private msMapperItemIDToGetInfo As String
+    Private ReadOnly mShowLock As New Object
 
     ''' <summary>
     ''' Sentinel layer type: with it, RunMapper_Task skips both SelectLayer and GetInfo.
@@ -35,16 +36,23 @@ Public Class CMapper : Implements IDisposable
         End If
 
         ' Capture several parameters for the thread
-        mbBringMapperToFront = BringMapperToFront
         ' The handle is read here, on the calling thread, because reading a form's Handle from the
-        ' worker thread would be a cross-thread call. A second Show can overwrite these fields
-        ' before an earlier thread reads them.
-        mhWndMainForm = Globals.gMainForm.Handle.ToInt32
-        mnLayerTypeToSelect = layerTypeToSelect
-        msMapperItemIDToGetInfo = mapperItemIDToGetInfo
+        ' worker thread would be a cross-thread call. Each worker copies its own values into the
+        ' fields while holding mShowLock, so requests run one at a time.
+        Dim hWndMainForm As Integer = Globals.gMainForm.Handle.ToInt32
 
         Trace.WriteLine("CMapper.Show: starting worker thread for RunMapper_Task")
-        Dim t As New System.Threading.Thread(AddressOf RunMapper_Task)
+        Dim t As New System.Threading.Thread(
+            Sub()
+                SyncLock mShowLock
+                    mbBringMapperToFront = BringMapperToFront
+                    mhWndMainForm = hWndMainForm
+                    mnLayerTypeToSelect = layerTypeToSelect
+                    msMapperItemIDToGetInfo = mapperItemIDToGetInfo
+                    RunMapper_Task()
+                End SyncLock
+            End Sub
+        )
         ' The apartment state must be set before Start; it cannot be changed once the thread is
         ' running.
         t.SetApartmentState(System.Threading.ApartmentState.STA)
@@ -62,7 +70,11 @@ Public Class CMapper : Implements IDisposable
                 Dim t As New System.Threading.Thread(
                     Sub()
                         Trace.WriteLine("CMapper.OnDataChanged: about to call mMapperProxy.OnDataChanged")
-                        mMapperProxy.OnDataChanged()
+                        Try
+                            mMapperProxy.OnDataChanged()
+                        Catch ex As Exception
+                            Trace.WriteLine("EXCEPTION when trying to OnDataChanged from CMapper.OnDataChanged." & System.Environment.NewLine & ex.ToString)
+                        End Try
                     End Sub
                 )
                 t.SetApartmentState(System.Threading.ApartmentState.STA)
@@ -82,7 +94,12 @@ Public Class CMapper : Implements IDisposable
         ' The flag is set before the proxy's Show, so Dispose and OnDataChanged treat the mapper
         ' as shown even if Show is still running or throws.
         mbMapperWasShown = True
-        mMapperProxy.Show(mobjApplication)
+        Try
+            mMapperProxy.Show(mobjApplication)
+        Catch ex As Exception
+            Trace.WriteLine("EXCEPTION when trying to Show from CMapper.RunMapper_Task." & System.Environment.NewLine & ex.ToString)
+            Exit Sub
+        End Try
 
         If mnLayerTypeToSelect <> NO_LAYER Then
             ' A failed layer selection is only logged; the window is still brought to the front.
@@ -102,7 +119,12 @@ Public Class CMapper : Implements IDisposable
         If mbBringMapperToFront Then
             ' Mapper taskbar button needs to come to the front.
             Trace.WriteLine("CMapper.RunMapper_Task: about to WindowActivateAndRestore(mMapperProxy.hWnd)")
-            hWnd = mMapperProxy.hWnd
+            Try
+                hWnd = mMapperProxy.hWnd
+            Catch ex As Exception
+                Trace.WriteLine("EXCEPTION when trying to get mMapperProxy.hWnd from CMapper.RunMapper_Task." & System.Environment.NewLine & ex.ToString)
+                Exit Sub
+            End Try
         Else
             ' QUAD taskbar button needs to come to the front
             Trace.WriteLine("CMapper.RunMapper_Task: about to WindowActivateAndRestore(Globals.gMainForm.Handle.ToInt32)")
@@ -213,20 +235,21 @@ Public Class CMapper : Implements IDisposable
                 Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: About to try to get myProcess from iProcessID " & Str(nProcessID))
                 ' GetProcessById throws when no process has that ID; the catch below then leaves
                 ' bKilled False.
-                Dim myProcess As Process = Process.GetProcessById(nProcessID)
+                Using myProcess As Process = Process.GetProcessById(nProcessID)
 
-                If Not myProcess Is Nothing Then
-                    Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: myProcess.ProcessName is " & myProcess.ProcessName)
+                    If Not myProcess Is Nothing Then
+                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: myProcess.ProcessName is " & myProcess.ProcessName)
 
-                    ' Only a process whose name matches the configured exe name, ignoring case, is
-                    ' killed, so a handle that belongs to another process never ends that process.
-                    If myProcess.ProcessName.Equals(sProcessName, StringComparison.OrdinalIgnoreCase) Then
-                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: about to myProcess.Kill the SELTERAMapperProxy")
-                        myProcess.Kill()
-                        bKilled = True
-                        Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: after myProcess.Kill. bKilled=True")
+                        ' Only a process whose name matches the configured exe name, ignoring case, is
+                        ' killed, so a handle that belongs to another process never ends that process.
+                        If myProcess.ProcessName.Equals(sProcessName, StringComparison.OrdinalIgnoreCase) Then
+                            Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: about to myProcess.Kill the SELTERAMapperProxy")
+                            myProcess.Kill()
+                            bKilled = True
+                            Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: after myProcess.Kill. bKilled=True")
+                        End If
                     End If
-                End If
+                End Using
             Catch ex As Exception
                 Trace.WriteLine("CMapper.KillSELTERAMapperProxyProcess: Exception during myProcess.Kill " & System.Environment.NewLine & ex.ToString)
             End Try
