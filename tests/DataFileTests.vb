@@ -74,6 +74,14 @@ Public Class DataFileTests
         Dim sMessage As String = Nothing
         Assert.False(objFile.IsValid(sMessage, Nothing))
         Assert.Contains("greater than the maximum of 5", sMessage)
+
+        ' A too long text names its field, which the main form then focuses.
+        objFile.GetMember("RUN", "Count").CurrentIntegerValue = 2
+        objFile.GetMember("RUN", "Title").CurrentStringValue = "Much too long"
+        Dim ctr As Windows.Forms.Control = Nothing
+        Assert.False(objFile.IsValid(sMessage, Nothing, ctr))
+        Assert.Contains("longer than 10 characters", sMessage)
+        Assert.Equal("Much too long", ctr.Text)
     End Sub
 
 End Class

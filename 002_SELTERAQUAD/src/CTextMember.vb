@@ -397,9 +397,11 @@ Public Class CTextMember
                 Dim textmid As String = mcontrol.Text
                 If Len(textmid) > MaxLength Then
                     sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.ExpandTranslation(11000, Generic.TrimStr(Me.MaxLength))
+                    ctr = mcontrol
                     Return False
                 ElseIf Len(textmid) = 0 And Not Me.BlankValueAllowed Then
                     sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(11005)
+                    ctr = mcontrol
                     Return False
                 Else
                     'check if this details not one of those specifically disallowed
@@ -408,6 +410,7 @@ Public Class CTextMember
                         ' Trimmed and case-insensitive, so " abc " matches "ABC".
                         If UCase(Trim(textmid)) = UCase(Trim(s)) Then
                             sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(11006)
+                            ctr = mcontrol
                             bDisallowedValues = False
                         End If
                     Next s
