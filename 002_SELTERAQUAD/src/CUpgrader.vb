@@ -29,7 +29,7 @@ Public Class CUpgrader
         filOldData = New CTextFile
         filOldData.Path = sOldDataFilePath
         ' delete the new data file
-        Kill(sNewDataFilePath)
+        If System.IO.File.Exists(sNewDataFilePath) Then Kill(sNewDataFilePath)
         filNewData = New CTextFile
         filNewData.Path = sNewDataFilePath
         Me.Upgrade(filOldData, filNewData, bSilent, bSuccess)
