@@ -278,7 +278,7 @@ Public Module Generic
 
         ' Only a matching pair at both ends is removed, and only one layer; the inside is trimmed
         ' again.
-        If Left(sPath, 1) = sQuoteChar And Right(sPath, 1) = sQuoteChar Then
+        If Len(sPath) >= 2 And Left(sPath, 1) = sQuoteChar And Right(sPath, 1) = sQuoteChar Then
             sPath = Mid(sPath, 2, Len(sPath) - 2)
             sOutput = Trim(sPath)
             Return sOutput
