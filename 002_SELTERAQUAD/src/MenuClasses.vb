@@ -158,6 +158,7 @@ Public MustInherit Class CMapperLayer
 					Throw
 				End Try
 			End Sub))
+		Geometry = oGeometry
 		Warning = sWarning
 	End Sub
 
