@@ -50,19 +50,20 @@ Public Class PopoutButtonControl
         Dim end_ As New Point(CInt(endXFraction * Width), CInt(endYFraction * Height))
         Using p As New Pen(SystemColors.ControlText, 1)
             g.DrawLine(p, begin_, end_)
-            Dim b As New SolidBrush(SystemColors.ControlText)
+            Using b As New SolidBrush(SystemColors.ControlText)
 
-            ' Arrowhead points out
-            g.FillPolygon(b, _
-                New Point() { _
-                end_, _
-                New Point(end_.X, _
-                          CInt(end_.Y - Math.Sign(end_.Y - begin_.Y) * _
-                              dARROWHEAD_FRACTION * Height)), _
-                New Point(CInt(end_.X - Math.Sign(end_.X - begin_.X) * _
-                              dARROWHEAD_FRACTION * Width), _
-                          end_.Y) _
-                })
+                ' Arrowhead points out
+                g.FillPolygon(b, _
+                    New Point() { _
+                    end_, _
+                    New Point(end_.X, _
+                              CInt(end_.Y - Math.Sign(end_.Y - begin_.Y) * _
+                                  dARROWHEAD_FRACTION * Height)), _
+                    New Point(CInt(end_.X - Math.Sign(end_.X - begin_.X) * _
+                                  dARROWHEAD_FRACTION * Width), _
+                              end_.Y) _
+                    })
+            End Using
         End Using
     End Sub
 End Class
