@@ -93,7 +93,7 @@ Public Class ArrayGridTests
         Dim frm As frmMain = StartProgram(CopyOfExample("years.dat"))
         Try
             ClickNode(frm, "Emissions")
-            WithDialogs(Sub() FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso b.Text = "Years...").PerformClick(),
+            Dim texts As List(Of String) = WithDialogs(Sub() FindControls(Of Button)(frm).Single(Function(b) b.Visible AndAlso b.Text = "Years...").PerformClick(),
                 New Action(Of Form)(
                     Sub(dlg As Form)
                         Dim ids As DataGridView = FindControl(Of DataGridView)(dlg, "mDataGridView")
@@ -101,8 +101,16 @@ Public Class ArrayGridTests
                         ids.CurrentCell = ids.Rows(1).Cells(0)
                         FindControl(Of Button)(dlg, "cmdDelete").PerformClick()
                         FindControl(Of Button)(dlg, "cmdNew").PerformClick()
-                        FindControl(Of Button)(dlg, "cmdOK").PerformClick()
-                    End Sub), "OK")
+                        ' A cleared ID is refused with a message, and the dialog stays open.
+                        ids.Rows(1).Cells(0).Value = Nothing
+                        Try
+                            FindControl(Of Button)(dlg, "cmdOK").PerformClick()
+                        Finally
+                            ids.Rows(1).Cells(0).Value = "Year"
+                            FindControl(Of Button)(dlg, "cmdOK").PerformClick()
+                        End Try
+                    End Sub), "OK", "OK")
+            Assert.Equal("A value is required.", texts(2))
             Assert.True(frm.Enabled)
             Dim grid As DataGridView = VisibleGrid(frm)
             Assert.Equal(New String() {"Pollutant", "Y2019", "Year"}, grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.HeaderText).ToArray())

@@ -170,7 +170,7 @@ ErrorHandler:
             End If
             ' if writing as csv file, column header cannot contain comma
             ' column name should always be written with quotes - comma will then be OK
-            If mParentArray.WriteDataAsCSV And (repColID.Contains(",") OrElse repColID.Contains("""")) Then
+            If mParentArray.WriteDataAsCSV AndAlso repColID IsNot Nothing AndAlso (repColID.Contains(",") OrElse repColID.Contains("""")) Then
                 ErrMsg = gRM.LoadResString(10816)   ' "Column name cannot contain comma or quotes"
             End If
 
