@@ -220,6 +220,9 @@ L0:
         If sFilePath <> "" Then
             If UCase(sFilePath) = UCase(gsCurrentFilePath) Then Exit Sub
             Dim sMsg As String = gRM().LoadResString(10008)
+            If MsgBox(sMsg & vbCrLf & sFilePath, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Nothing) = MsgBoxResult.Yes Then
+                FileOpen_Click(sFilePath)
+            End If
         End If
     End Sub
 
@@ -776,6 +779,9 @@ L0:
         Private Sub DeleteAllSectionsWithPrompt()
             'Show the warning message box
             If MsgBox(gRM().LoadResString(10014), MsgBoxStyle.OkCancel, Nothing) = MsgBoxResult.Cancel Then Exit Sub
+            For Each sectionNode As SectionTreeNode In Me.Nodes
+                Globals.gMainForm.mSectionTreeNodes.Remove(sectionNode)
+            Next
             Me.Nodes.Clear()
             Me.RepeatingSectionManager.DeleteAllSections()
             Globals.gMainForm.SelectNextSectionNode(Me)
@@ -827,12 +833,13 @@ L0:
         End Sub
 
         Private Sub RepeatingSectionManager_SectionDeleted(ByVal objDeleted As CSection) Handles RepeatingSectionManager.SectionDeleted
-            For Each sectionNode As SectionTreeNode In Globals.gMainForm.mSectionTreeNodes
+            For Each sectionNode As SectionTreeNode In Globals.gMainForm.mSectionTreeNodes.ToArray()
                 If sectionNode.Section Is objDeleted Then
                     If Globals.gMainForm.treeView.SelectedNode Is sectionNode Then
                         objDeleted.ParentRepeatingSectionManager.ViewOverview()
                     End If
                     sectionNode.Remove()
+                    Globals.gMainForm.mSectionTreeNodes.Remove(sectionNode)
                 End If
             Next
         End Sub
