@@ -57,7 +57,7 @@ err_Renamed:
             Dim sTemplateFile As String = Me.txtTemplateFile.Text
             ' bTemplateFileIsValid shows its own message, so only the tab is reselected here.
             If bTemplateFileIsValid() = False Then
-                Me.tabTemplate.Select()
+                Me.tabMain.SelectedTab = Me.tabTemplate
                 Exit Sub
             End If
             SetTemplateFile(sTemplateFile)
