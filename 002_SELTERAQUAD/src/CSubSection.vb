@@ -102,10 +102,14 @@ Public Class CSubSection
     Public Sub SetWidthForHorizontalScrollbar(nRight As Integer)
         Dim nRightAbsolute As Integer
 
-        ' Converts a right edge into form coordinates by adding this subsection's left offset and,
-        ' with borders, the 12 px indent, then passes it up toward the top-level subsection.
+        ' Converts a right edge into the parent's coordinates by adding this subsection's left
+        ' offset within the parent and, with borders, the 12 px indent, then passes it up toward
+        ' the top-level subsection, which takes it in form coordinates.
         nRightAbsolute = nRight
         nRightAbsolute = nRightAbsolute + AbsoluteLeft
+        If (ParentSubSection IsNot Nothing) Then
+            nRightAbsolute = nRightAbsolute - ParentSubSection.AbsoluteLeft
+        End If
         If (Borders) Then
             nRightAbsolute = nRightAbsolute + BORDER_INDENT
         End If
