@@ -128,20 +128,20 @@ Public Class CTextMember
             ' Values are pairs, caption first. Example: "Low|0.5|High|2" gives two options with
             ' values 0.5 and 2.
             If (UBound(sNextCapAndVal) + 1) Mod 2 <> 0 Then Call InternalError("Must have a whole number of captions and values " & TypeName(Me) & " " & Caption)
-            Dim Gapandval As String
+            Dim sVal As String
             For i As Integer = LBound(sNextCapAndVal) To UBound(sNextCapAndVal) Step 2
-                Gapandval = Trim(sNextCapAndVal(i + 1))
+                sVal = Trim(sNextCapAndVal(i + 1))
                 Dim sCap As String = Trim(sNextCapAndVal(i))
                 Select Case Style
                 Case CTextMemberStyle.gnFLOAT
                     ' Val reads only a leading number with "." as the decimal point, so "2.5x"
                     ' gives 2.5 and "abc" gives 0.
-                    allCapsAndVals.Add(New DropdownOption(sCap, Val(Gapandval)))
+                    allCapsAndVals.Add(New DropdownOption(sCap, Val(sVal)))
                 Case CTextMemberStyle.gnINTEGER
                     ' CInt rounds halves to even: "2.5" gives 2 and "3.5" gives 4.
-                    allCapsAndVals.Add(New DropdownOption(sCap, CInt(Val(Gapandval))))
+                    allCapsAndVals.Add(New DropdownOption(sCap, CInt(Val(sVal))))
                 Case CTextMemberStyle.gnFREE_TEXT
-                    allCapsAndVals.Add(New DropdownOption(sCap, Gapandval))
+                    allCapsAndVals.Add(New DropdownOption(sCap, sVal))
                 Case Else
                     Call InternalError("Invalid style property")
                 End Select
@@ -346,13 +346,13 @@ Public Class CTextMember
 
         Select Case Me.Style
             Case CTextMemberStyle.gnFILE_PATH, CTextMemberStyle.gnDIRECTORY_PATH
-                Dim filemid As String = mcontrol.Text
+                Dim sPath As String = mcontrol.Text
                 ' An empty path always passes, whatever PathMustExist says; BlankValueAllowed
                 ' applies only to free text.
-                If PathMustExist = False OrElse filemid = vbNullString Then
+                If PathMustExist = False OrElse sPath = vbNullString Then
                     Return True
                 ElseIf Style = CTextMemberStyle.gnFILE_PATH Then
-                    If Not File.Exists(filemid) Then
+                    If Not File.Exists(sPath) Then
                         sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(10609)
                         ctr = mcontrol
                         Return False
@@ -360,7 +360,7 @@ Public Class CTextMember
                         Return True
                     End If
                 Else 'directory path cannot have linedefault - it is a user defined path.
-                    If Not Directory.Exists(filemid) Then
+                    If Not Directory.Exists(sPath) Then
                         sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(10610) 'the folder specified cannot be reached.
                         ctr = mcontrol
                         Return False
@@ -375,8 +375,8 @@ Public Class CTextMember
                 Dim sOther As String = ""
                 'use the ParseTag routine
                 Call Generic.ParseTag(mcontrol.Tag, sMin, sMax, sOther)
-                Dim minmid As Double = Generic.StrictCDbl(sMin)
-                Dim maxmid As Double = Generic.StrictCDbl(sMax)
+                Dim dMin As Double = Generic.StrictCDbl(sMin)
+                Dim dMax As Double = Generic.StrictCDbl(sMax)
                 'check if the value lies within the allowed range 
                 Dim numberType As NumberTypeEnum
                 If Me.Style = CTextMemberStyle.gnINTEGER Then
@@ -384,7 +384,7 @@ Public Class CTextMember
                 Else
                     numberType = NumberTypeEnum.IntegersAndReals
                 End If
-                sMessageOut = ManualRangeCheck(mcontrol.Text, minmid, maxmid, True, numberType)
+                sMessageOut = ManualRangeCheck(mcontrol.Text, dMin, dMax, True, numberType)
                 'report an offending value
                 If Len(sMessageOut) > 0 Then
                     sMessage = Me.Caption & vbNewLine & vbNewLine & sMessageOut
@@ -394,12 +394,12 @@ Public Class CTextMember
                     Return True
                 End If
             Case CTextMemberStyle.gnFREE_TEXT
-                Dim textmid As String = mcontrol.Text
-                If Len(textmid) > MaxLength Then
+                Dim sText As String = mcontrol.Text
+                If Len(sText) > MaxLength Then
                     sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.ExpandTranslation(11000, Generic.TrimStr(Me.MaxLength))
                     ctr = mcontrol
                     Return False
-                ElseIf Len(textmid) = 0 And Not Me.BlankValueAllowed Then
+                ElseIf Len(sText) = 0 And Not Me.BlankValueAllowed Then
                     sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(11005)
                     ctr = mcontrol
                     Return False
@@ -408,7 +408,7 @@ Public Class CTextMember
                     Dim bDisallowedValues As Boolean = True
                     For Each s As String In masDisallowedValues
                         ' Trimmed and case-insensitive, so " abc " matches "ABC".
-                        If UCase(Trim(textmid)) = UCase(Trim(s)) Then
+                        If UCase(Trim(sText)) = UCase(Trim(s)) Then
                             sMessage = Me.Caption & vbNewLine & vbNewLine & gRM.LoadResString(11006)
                             ctr = mcontrol
                             bDisallowedValues = False
