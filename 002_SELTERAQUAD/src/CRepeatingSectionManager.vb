@@ -265,23 +265,23 @@ Public Class CRepeatingSectionManager
     '=========================================================================================================
     '=========================================================================================================
     Public Sub ReadDataFromFile(ByVal file As CAbstractTextFile)
-        Dim ssS As String
+        Dim sLine As String
         Dim nNumSections As Integer
         Dim nCtr As Integer
         Dim objSection As CSection
 
-        ssS = file.ReadNextLine()
+        sLine = file.ReadNextLine()
         ' The keyword match ignores case.
-        If StrComp(Keyword, ssS, CompareMethod.Text) <> 0 Then
+        If StrComp(Keyword, sLine, CompareMethod.Text) <> 0 Then
             Generic.InternalError("Expected keyword " & Keyword & " in file")
         End If
-        ssS = file.ReadNextLine()
-        If Trim(ssS) = "" Then
+        sLine = file.ReadNextLine()
+        If Trim(sLine) = "" Then
             Generic.InternalError("Expected integer value for number of sections for " & Keyword)
         End If
         ' Val reads only the leading number, so "3 sections" gives 3 and non-numeric text gives 0
         ' sections.
-        nNumSections = Val(ssS)
+        nNumSections = Val(sLine)
         Sections.Clear()
         ' All sections are created before any is read. The stored count must therefore match the
         ' number of section blocks that follow.
@@ -291,8 +291,8 @@ Public Class CRepeatingSectionManager
         For Each objSection In Sections
             ' One blank line before a section block is skipped. A line holding only spaces counts
             ' as blank because it is trimmed.
-            ssS = file.PeekNextLine()
-            If Trim(ssS) = "" Then
+            sLine = file.PeekNextLine()
+            If Trim(sLine) = "" Then
                 file.ReadNextLine()
             End If
             objSection.ReadDataFromFile(file)
