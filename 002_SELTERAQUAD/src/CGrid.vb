@@ -91,14 +91,14 @@ Public Class CGrid
 		Dim firstWord As String = Trim(UCase(Mid(syntaxLine, Len("BEGIN") + 1)))
 
 		If firstWord = "ROW" Then
-			Dim objRownRow As New CGridRowDef()
+			Dim objNewRow As New CGridRowDef()
 
 			' The row number is set before Add, so it always equals the row's index in mRowDefs.
-			objRownRow.RowNumber = mRowDefs.Count
+			objNewRow.RowNumber = mRowDefs.Count
 
-			mRowDefs.Add(objRownRow)
+			mRowDefs.Add(objNewRow)
 
-			result = objRownRow
+			result = objNewRow
 
 		Else
 			Throw New Exception("Unrecognised child type in array syntax file entry: '" & firstWord & "'" & ErrorMessageHint())
@@ -1185,14 +1185,14 @@ Public Class CGrid
 			End If
 			Dim objContextMenu As New ContextMenu()
 			mobjContextMenu = objContextMenu
-			Dim miSelectAll As New Windows.Forms.MenuItem(gRM().LoadResString(11300))
+			Dim miCopyTable As New Windows.Forms.MenuItem(gRM().LoadResString(11300))
 			' Lambdas let these parameterless Subs handle Click. The first
 			' item copies, the second pastes.
-			AddHandler miSelectAll.Click, Sub() CopyAllCellsToClipboard()
-			objContextMenu.MenuItems.Add(miSelectAll)
-			Dim mingCopyWholeTable As New Windows.Forms.MenuItem(gRM().LoadResString(11301))
-			AddHandler mingCopyWholeTable.Click, Sub() PasteAllCellsFromClipboard()
-			objContextMenu.MenuItems.Add(mingCopyWholeTable)
+			AddHandler miCopyTable.Click, Sub() CopyAllCellsToClipboard()
+			objContextMenu.MenuItems.Add(miCopyTable)
+			Dim miPasteTable As New Windows.Forms.MenuItem(gRM().LoadResString(11301))
+			AddHandler miPasteTable.Click, Sub() PasteAllCellsFromClipboard()
+			objContextMenu.MenuItems.Add(miPasteTable)
 
 			objContextMenu.Show(Me.mDataGridView, New Point(e.X, e.Y))
 
