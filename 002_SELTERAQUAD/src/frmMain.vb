@@ -461,7 +461,7 @@ L0:
         Using New MouseCursorHelper(Me, Cursors.WaitCursor)
             gsCurrentFilePath = ""      'Reset the file path so the save dialog has no initial directory in which to look
             Dim sTemplateFilePath As String = GetTemplateFile()
-            If sTemplateFilePath = "%NO_TEMPLATE%" Then
+            If sTemplateFilePath = gsNO_TEMPLATE_FILE Then
                 Trace.WriteLine("frmMain.ResetData: No template file has been specified")
                 mDataFileContents.ResetData()
                 RefreshAllRepeatingSectionNodes()
@@ -473,7 +473,7 @@ L0:
                 Catch ex As Exception
                     Trace.WriteLine("Unable to open template file." & vbNewLine & ex.ToString)
                     MsgBox(gRM().ExpandTranslation(10012, sTemplateFilePath) & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.OkOnly, Nothing)
-                    SetTemplateFile("%NO_TEMPLATE%")
+                    SetTemplateFile(gsNO_TEMPLATE_FILE)
                     mDataFileContents.ResetData()
                     RefreshAllRepeatingSectionNodes()
                 End Try
@@ -568,7 +568,7 @@ L0:
     Public Sub ShowMapperLayer(ByVal layerTypeToSelect As Short, Optional ByVal sMapperItemIDToGetInfo As String = "")
         'Show the mapper, but select the layer only if we're after an item's info, or if INI setting SelectLayerOnMapperButtonClick is True
         If Not ReadWriteINIBoolean("MapperQUAD", "SelectLayerOnMapperButtonClick", True, "") And sMapperItemIDToGetInfo = "" Then
-            layerTypeToSelect = -1
+            layerTypeToSelect = CMapper.NO_LAYER
         End If
         ShowMapper(True, layerTypeToSelect, sMapperItemIDToGetInfo)
     End Sub

@@ -52,7 +52,7 @@ err_Renamed:
         ' invalid template keeps the dialog open.
         SetViewerPreferences(nViewer, sUserViewPref)
         If Me.rbnNoTemplateFile.Checked Then
-            SetTemplateFile("%NO_TEMPLATE%")
+            SetTemplateFile(gsNO_TEMPLATE_FILE)
         ElseIf Me.rbnUseTemplateFile.Checked Then
             Dim sTemplateFile As String = Me.txtTemplateFile.Text
             ' bTemplateFileIsValid shows its own message, so only the tab is reselected here.
@@ -65,9 +65,9 @@ err_Renamed:
             Throw New Exception("One of the template file radio buttons should be checked.")
         End If
 
-        ' Hiding keeps the instance and its controls. Load runs only on the first show, so
-        ' reopening does not reread the stored settings. The result ends the modal loop, which
-        ' hiding alone does not do under Mono.
+        ' Hiding keeps the instance and its controls until the menu item disposes it; each opening
+        ' makes a new one. The result ends the modal loop, which hiding alone does not do under
+        ' Mono.
         Me.DialogResult = DialogResult.OK
         Me.Hide()
     End Sub
@@ -114,9 +114,8 @@ err_Renamed:
         Me.txtUserViewPreference.Text = sUserViewPref
 
         Dim sTemplateFile As String = GetTemplateFile()
-        ' "%NO_TEMPLATE%" is the stored marker for default data; it must match the value
-        ' cmdOK_Click saves.
-        If sTemplateFile = "%NO_TEMPLATE%" Then
+        ' gsNO_TEMPLATE_FILE is the stored marker for default data.
+        If sTemplateFile = gsNO_TEMPLATE_FILE Then
             Me.rbnNoTemplateFile.Checked = True
             Me.txtTemplateFile.Text = ""
         Else
