@@ -1217,7 +1217,7 @@ Public Class CArray
         frm.Height = gMainForm.Height
         frm.MinimizeBox = False
         frm.ControlBox = False
-        frm.MinimumSize = CType(gMainForm, Form).MinimumSize
+        frm.MinimumSize = gMainForm.MinimumSize
         AddHandler frm.Shown, Sub()
                                   frm.Top = gMainForm.Top
                                   frm.Left = gMainForm.Left
