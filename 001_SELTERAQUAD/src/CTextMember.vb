@@ -565,7 +565,7 @@ Public Class CTextMember
         Return Me.IsMappable
     End Function
 
-    Private bu As FileLayer
+    Private mFileLayer As FileLayer
 
     ''' <summary>
     ''' One FileLayer is fetched once and then refreshed from the current settings on every call. A
@@ -573,11 +573,11 @@ Public Class CTextMember
     ''' </summary>
     Protected Overrides Function GetMapperLayer_Worker() As ILayer
 
-        If bu Is Nothing Then
-            bu = gMainForm.MapperGetFileLayer()
+        If mFileLayer Is Nothing Then
+            mFileLayer = gMainForm.MapperGetFileLayer()
         End If
 
-        With bu
+        With mFileLayer
             .FilePath = Me.CurrentStringValue
             .Hidden = Not Me.Enabled
             .Name = Me.MapperLayerName
@@ -588,7 +588,7 @@ Public Class CTextMember
             .Strict = Me.MapperDataStrict
         End With
 
-        Return bu
+        Return mFileLayer
 
     End Function
 

@@ -624,26 +624,26 @@ Public Class CTextMember
     Public Overrides Function IsMapperLayer() As Boolean
         Return Me.IsMappable
     End Function
-    Private cg As SELTERAMapper.FileLayer
+    Private mFileLayer As SELTERAMapper.FileLayer
     ''' <summary>
     ''' The layer object is fetched from the main form once and reused; its properties are refreshed
     ''' on every call. CurrentStringValue throws for numeric styles, so only string-type members can
     ''' be mappable.
     ''' </summary>
     Protected Overrides Function GetMapperLayer_Worker() As ILayer
-        If cg Is Nothing Then
-            cg = gMainForm.MapperGetFileLayer
+        If mFileLayer Is Nothing Then
+            mFileLayer = gMainForm.MapperGetFileLayer
         End If
-        cg.FilePath = CurrentStringValue
+        mFileLayer.FilePath = CurrentStringValue
         ' A disabled member's layer stays in the map but hidden.
-        cg.Hidden = Not Me.Enabled
-        cg.Name = MapperLayerName 'Can only come from the DAT file
-        cg.LayerType = MapperLayerType 'Only from XML file
-        cg.HeaderAlias = Me.MapperHeaderAlias
-        cg.ElevationAlias = Me.MapperElevationAlias
-        cg.DataStart = Me.MapperDataStart
-        cg.Strict = Me.MapperDataStrict
-        Return cg
+        mFileLayer.Hidden = Not Me.Enabled
+        mFileLayer.Name = MapperLayerName 'Can only come from the DAT file
+        mFileLayer.LayerType = MapperLayerType 'Only from XML file
+        mFileLayer.HeaderAlias = Me.MapperHeaderAlias
+        mFileLayer.ElevationAlias = Me.MapperElevationAlias
+        mFileLayer.DataStart = Me.MapperDataStart
+        mFileLayer.Strict = Me.MapperDataStrict
+        Return mFileLayer
     End Function
 
     Private Sub mcmdBrowse_Click(sender As System.Object, e As System.EventArgs) Handles mcmdBrowse.Click
