@@ -779,11 +779,9 @@ L0:
         Private Sub DeleteAllSectionsWithPrompt()
             'Show the warning message box
             If MsgBox(gRM().LoadResString(10014), MsgBoxStyle.OkCancel, Nothing) = MsgBoxResult.Cancel Then Exit Sub
-            For Each sectionNode As SectionTreeNode In Me.Nodes
-                Globals.gMainForm.mSectionTreeNodes.Remove(sectionNode)
-            Next
-            Me.Nodes.Clear()
             Me.RepeatingSectionManager.DeleteAllSections()
+            ' With no sections left, this takes every node out of the tree and the node list.
+            RefreshSectionNodes()
             Globals.gMainForm.SelectNextSectionNode(Me)
         End Sub
         Public Overrides Sub OnNodeMouseClick(sender As Object, e As TreeNodeMouseClickEventArgs)
