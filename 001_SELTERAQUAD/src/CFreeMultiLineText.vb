@@ -67,10 +67,12 @@ Public Class CFreeMultiLineText
         Dim asLines() As String
         Dim sLine As String
 
-        ' An empty value writes a single empty line before the terminator.
-        asLines = Split(Me.CurrentValue, vbCrLf)
+        ' A blank line would end the text early on reading, so the text's empty lines are left
+        ' out; an empty value writes only the terminator.
+        asLines = Split(Me.CurrentValue, vbLf)
         For Each sLine In asLines
-            file.AddLine(sLine)
+            sLine = sLine.TrimEnd(CChar(vbCr))
+            If Trim(sLine) <> "" Then file.AddLine(sLine)
         Next sLine
 
         ' Terminate
